@@ -1,0 +1,264 @@
+Imports System.Security.Cryptography
+Imports System.Text
+
+Namespace Lfi
+''' <summary>
+''' Wraps an LFSO connection. Server, Repository and Credentials can only be set while closed. Port
+''' can be set anytime but is read only by Open.
+''' </summary>
+Friend Class Connection
+    Implements IDisposable
+
+    Private m_cn As LFSO80Lib.LFConnection
+    Private m_db As LFSO80Lib.LFDatabase
+    Private m_sCredentials As String
+    Private m_nPort As Integer
+    Private m_sRepository As String
+    Private m_sServer As String
+    Private m_bDisposed As Boolean
+
+    ''' <summary>
+    ''' Never throws. On any failure both references are still dropped, so IsOpen then reports
+    ''' False.
+    ''' </summary>
+    Public Sub Close()
+        Try
+            If (m_db IsNot Nothing) Then
+                m_db = Nothing
+            End If
+
+            If (m_cn IsNot Nothing) Then
+                If (Not m_cn.IsTerminated) Then
+                    m_cn.Terminate()
+                End If
+                m_cn = Nothing
+            End If
+        Catch ex As Exception
+            m_db = Nothing
+            m_cn = Nothing
+        End Try
+    End Sub
+
+    Public Property Credentials() As String
+        Get
+            Return m_sCredentials
+        End Get
+        Set(ByVal value As String)
+            Me.ExceptionObjectOpen()
+
+            m_sCredentials = value
+        End Set
+    End Property
+
+    Public ReadOnly Property Database() As LFSO80Lib.LFDatabase
+        Get
+            Return m_db
+        End Get
+    End Property
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Me.Dispose(True)
+        GC.SuppressFinalize(Me)
+    End Sub
+    Protected Overridable Sub Dispose(ByVal bDisposing As Boolean)
+        If (m_bDisposed) Then Return
+
+        If (bDisposing) Then
+            Me.Close()
+        End If
+
+        m_bDisposed = True
+    End Sub
+    Protected ReadOnly Property Disposed() As Boolean
+        Get
+            Return m_bDisposed
+        End Get
+    End Property
+
+    Private Sub ExceptionObjectClosed()
+        If (Not Me.IsOpen()) Then
+            Throw New System.InvalidOperationException("The operation is not allowed when the object is closed.")
+        End If
+    End Sub
+    Private Sub ExceptionObjectOpen()
+        If (Me.IsOpen()) Then
+            Throw New System.InvalidOperationException("The operation is not allowed when the object is open.")
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' False when no connection object exists or IsTerminated throws.
+    ''' </summary>
+    Public ReadOnly Property IsOpen() As Boolean
+        Get
+            Try
+                If (m_cn IsNot Nothing) Then
+                    Return (Not m_cn.IsTerminated)
+                End If
+            Catch ex As Exception
+                Return False
+            End Try
+        End Get
+    End Property
+
+    Public Sub New()
+        Me.Reset()
+    End Sub
+
+    ''' <summary>
+    ''' Requires the closed state and non-empty Server and Repository. On failure Close runs so no
+    ''' half-built connection remains.
+    ''' </summary>
+    Public Sub Open()
+        Me.ExceptionObjectOpen()
+
+        If (String.IsNullOrEmpty(m_sServer)) Then Throw New ArgumentNullException("Server")
+        If (String.IsNullOrEmpty(m_sRepository)) Then Throw New ArgumentNullException("Repository")
+
+        Try
+            Dim lfsoApp As LFSO80Lib.LFApplication = New LFSO80Lib.LFApplicationClass()
+            Dim lfsoSv As LFSO80Lib.LFServer
+            ' Port 0 means the server is looked up by name alone.
+            If (m_nPort = 0) Then
+                lfsoSv = lfsoApp.GetServerByName(m_sServer)
+            Else
+                lfsoSv = lfsoApp.GetServerByNameAndPort(m_sServer, m_nPort)
+            End If
+
+            m_db = lfsoSv.GetDatabaseByName(m_sRepository)
+            m_cn = New LFSO80Lib.LFConnectionClass()
+
+            Dim ai As New Microsoft.VisualBasic.ApplicationServices.AssemblyInfo(Me.GetType().Assembly)
+            ' Uses the assembly's Title attribute as the application name.
+            m_cn.ApplicationName = ai.Title
+
+            ' Credentials must be applied before Create. Without them UserName and Password are
+            ' not set.
+            If (Not String.IsNullOrEmpty(m_sCredentials)) Then
+                Me.SetCredentials()
+            End If
+
+            m_cn.Create(m_db)
+        Catch ex As Exception
+            Me.Close()
+            Throw
+        End Try
+    End Sub
+
+    Public Property Port() As Integer
+        Get
+            Return m_nPort
+        End Get
+        Set(ByVal value As Integer)
+            m_nPort = value
+        End Set
+    End Property
+    Public Property Repository() As String
+        Get
+            Return m_sRepository
+        End Get
+        Set(ByVal value As String)
+            Me.ExceptionObjectOpen()
+
+            ' value must not be Nothing. Surrounding whitespace is removed.
+            m_sRepository = value.Trim()
+        End Set
+    End Property
+
+    Public Sub Reset()
+        Me.Close()
+
+        m_sCredentials = Nothing
+        m_nPort = 0
+        m_sRepository = Nothing
+        m_sServer = Nothing
+    End Sub
+    Public Property Server() As String
+        Get
+            Return m_sServer
+        End Get
+        Set(ByVal value As String)
+            Me.ExceptionObjectOpen()
+
+            m_sServer = value.Trim()
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' Credentials format is Base64 of a LocalMachine DPAPI blob of the UTF-16 user name,
+    ''' optionally followed by ";" and the same for the password. Examples: "U" sets the user only,
+    ''' "U;" also clears the password, ";P" sets nothing.
+    ''' </summary>
+    Private Sub SetCredentials()
+        Dim ue As New UnicodeEncoding()
+        ' These entropy bytes must match those used when the blobs were protected on this machine,
+        ' or Unprotect throws.
+        Dim baBytes(14) As Byte
+        Dim baCrap() As Byte = Nothing
+        ' Entropy placeholder: set the deployment's own 15 entropy bytes here.
+        baBytes(0) = 0 : baBytes(1) = 0 : baBytes(2) = 0 : baBytes(3) = 0
+        baBytes(4) = 0 : baBytes(5) = 0 : baBytes(6) = 0 : baBytes(7) = 0
+        baBytes(8) = 0 : baBytes(9) = 0 : baBytes(10) = 0 : baBytes(11) = 0
+        baBytes(12) = 0 : baBytes(13) = 0 : baBytes(14) = 0
+
+        Try
+            Dim nIndex As Integer
+
+            If (String.IsNullOrEmpty(m_sCredentials)) Then
+                m_cn.UserName = Nothing
+                m_cn.Password = Nothing
+                Return
+            End If
+
+            nIndex = m_sCredentials.IndexOf(";")
+
+            Select Case nIndex
+                Case 0
+                    Return
+                Case -1
+                    baCrap =
+                        Convert.FromBase64String(m_sCredentials)
+                    baCrap =
+                        ProtectedData.Unprotect(baCrap, baBytes, DataProtectionScope.LocalMachine)
+                    m_cn.UserName =
+                        ue.GetString(baCrap)
+
+                    ' Plaintext bytes are wiped right after use. The Finally block wipes any
+                    ' leftover buffer and the entropy.
+                    Array.Clear(baCrap, 0, baCrap.Length)
+                Case Else
+                    baCrap =
+                        Convert.FromBase64String(m_sCredentials.Substring(0, nIndex))
+                    baCrap =
+                        ProtectedData.Unprotect(baCrap, baBytes, DataProtectionScope.LocalMachine)
+                    m_cn.UserName =
+                        ue.GetString(baCrap)
+
+                    Array.Clear(baCrap, 0, baCrap.Length)
+
+                    baCrap =
+                        Convert.FromBase64String(m_sCredentials.Substring(nIndex + 1))
+                    ' An empty part after ";" decodes to zero bytes, which means no password.
+                    If (baCrap.Length <> 0) Then
+                        baCrap =
+                            ProtectedData.Unprotect(baCrap, baBytes, DataProtectionScope.LocalMachine)
+                        m_cn.Password =
+                            ue.GetString(baCrap)
+
+                        Array.Clear(baCrap, 0, baCrap.Length)
+                    Else
+                        m_cn.Password = Nothing
+                    End If
+
+            End Select
+            ' The buffers are already wiped here, so Finally skips them on success.
+            baCrap = Nothing
+        Catch ex As Exception
+            Throw
+        Finally
+            If (baCrap IsNot Nothing) Then Array.Clear(baCrap, 0, baCrap.Length)
+            Array.Clear(baBytes, 0, baBytes.Length)
+        End Try
+    End Sub
+End Class
+End Namespace

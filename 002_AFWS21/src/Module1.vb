@@ -1,0 +1,6 @@
+Friend Module Module1
+    ''' <summary>
+    ''' A module field, so one value is shared by all requests in the application domain.
+    ''' </summary>
+    Friend g_ As MyGlobals
+End Module
