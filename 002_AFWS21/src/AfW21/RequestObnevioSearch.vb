@@ -66,6 +66,36 @@ Partial Friend Class RequestObnevioSearch : Implements Request
   End Property
 
   'Public Methods
+  ''' <summary>
+  ''' Reads back what SerializeToXmlElement writes, through the property setters and their rules.
+  ''' guid and content are required; on any failure the request is left reset.
+  ''' </summary>
+  Public Sub DeserializeFromXmlElement(ByVal xelMe As System.Xml.XmlElement) Implements Request.DeserializeFromXmlElement
+    If xelMe Is Nothing Then Throw New System.ArgumentNullException("XmlElement")
+    Reset()
+    Try
+      Dim xel As System.Xml.XmlElement = xelMe.SelectSingleNode("guid")
+      If xel Is Nothing Then Throw New DeserializationException("request/guid")
+      m_gd = New System.Guid(xel.InnerText)
+      xelMe = xelMe.SelectSingleNode("content")
+      If xelMe Is Nothing Then Throw New DeserializationException("request/content")
+      Dim xn As System.Xml.XmlNode
+      For Each xn In xelMe.ChildNodes
+        Select Case xn.Name
+          Case "query" : Query = xn.InnerText
+          Case "target_client" : TargetClientAsString = xn.InnerText
+          Case "web_client_profile" : WebClientProfile = xn.InnerText
+          Case "web_client_url" : WebClientUrl = xn.InnerText
+          Case "weblink_database_id" : WebLinkDatabaseId = CInt(xn.InnerText)
+          Case "page_index" : PageIndex = CInt(xn.InnerText)
+          Case "page_size" : PageSize = CInt(xn.InnerText)
+        End Select
+      Next
+    Catch ex As System.Exception
+      Reset()
+      Throw
+    End Try
+  End Sub
   Public Sub Reset() Implements Request.Reset
     ' A reset request gets a new identity as well as cleared fields.
     m_gd = System.Guid.NewGuid

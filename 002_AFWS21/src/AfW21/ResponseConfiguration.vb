@@ -21,6 +21,30 @@ Partial Friend Class ResponseConfiguration : Implements Response
 #End Region
 
   'Public Methods
+  ''' <summary>
+  ''' Reads back what SerializeToXmlElement writes: guid and status are required, and the content's
+  ''' element becomes the XmlDocument. On any failure the response is left reset.
+  ''' </summary>
+  Public Sub DeserializeFromXmlElement(ByVal xelMe As System.Xml.XmlElement) Implements Response.DeserializeFromXmlElement
+    If xelMe Is Nothing Then Throw New System.ArgumentNullException("XmlElement")
+    Reset()
+    Try
+      Dim xel As System.Xml.XmlElement = xelMe.SelectSingleNode("guid")
+      If xel Is Nothing Then Throw New DeserializationException("response/guid")
+      m_gd = New System.Guid(xel.InnerText)
+      xel = xelMe.SelectSingleNode("status")
+      If xel Is Nothing Then Throw New DeserializationException("response/status")
+      m_sta.DeserializeFromXmlElement(xel)
+      xel = xelMe.SelectSingleNode("content/*")
+      If xel IsNot Nothing Then
+        m_xdc = New System.Xml.XmlDocument
+        m_xdc.AppendChild(m_xdc.ImportNode(xel, True))
+      End If
+    Catch ex As Exception
+      Reset()
+      Throw
+    End Try
+  End Sub
   Public Sub ProcessRequest(ByVal rq As Request, ByVal cxn As AFWS21.Lfi.Connection) Implements Response.ProcessRequest
     ' Argument checks throw before Reset, so an invalid call leaves the previous result untouched.
     If rq Is Nothing Then Throw New System.ArgumentNullException("Request")

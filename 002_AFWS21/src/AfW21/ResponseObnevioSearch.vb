@@ -51,6 +51,60 @@ Partial Friend Class ResponseObnevioSearch : Implements Response
     End Get
   End Property
   ''' <summary>
+  ''' Reads back what SerializeToXmlElement writes: guid, status and content are required. On any
+  ''' failure the response is left reset.
+  ''' </summary>
+  Public Sub DeserializeFromXmlElement(ByVal xelMe As System.Xml.XmlElement) Implements Response.DeserializeFromXmlElement
+    If xelMe Is Nothing Then Throw New System.ArgumentNullException("XmlElement")
+    Reset()
+    Try
+      Dim xel As System.Xml.XmlElement = xelMe.SelectSingleNode("guid")
+      If xel Is Nothing Then Throw New DeserializationException("response/guid")
+      m_gd = New System.Guid(xel.InnerText)
+      xel = xelMe.SelectSingleNode("status")
+      If xel Is Nothing Then Throw New DeserializationException("response/status")
+      m_sta.DeserializeFromXmlElement(xel)
+      xelMe = xelMe.SelectSingleNode("content")
+      If xelMe Is Nothing Then Throw New DeserializationException("response/content")
+      Dim xn As System.Xml.XmlNode
+      Dim xnl As System.Xml.XmlNodeList
+      Dim i, j As Integer
+      For Each xn In xelMe.ChildNodes
+        Select Case xn.Name
+          Case "query" : m_sQuery = xn.InnerText
+          Case "target_client" : TargetClientAsString = xn.InnerText
+          Case "web_client_profile" : m_sWebClientProfile = xn.InnerText
+          Case "web_client_url" : m_sWebClientUrl = xn.InnerText
+          Case "weblink_database_id" : m_nWebLinkDatabaseId = CInt(xn.InnerText)
+          Case "page_index" : m_nPageIndex = CInt(xn.InnerText)
+          Case "page_size" : m_nPageSize = CInt(xn.InnerText)
+          Case "rows_total" : m_nRowsTotal = CInt(xn.InnerText)
+          Case "rows_returned" : m_nRowsReturned = CInt(xn.InnerText)
+          Case "rows_nmr" : m_bNoMoreRows = CBool(xn.InnerText)
+          Case "columns"
+            ' Each column goes back to the position its index attribute names.
+            xnl = xn.SelectNodes("column")
+            If xnl.Count > 0 Then ReDim m_sColumns(xnl.Count - 1)
+            For i = 0 To xnl.Count - 1
+              m_sColumns(CInt(xnl(i).Attributes("index").Value)) = xnl(i).InnerText
+            Next
+          Case "rows"
+            ' Attribute cj of the i-th row is cell (j, i); no row leaves Rows as Nothing.
+            xnl = xn.SelectNodes("row")
+            If xnl.Count > 0 Then ReDim m_sRows(xnl(0).Attributes.Count - 1, xnl.Count - 1)
+            For i = 0 To xnl.Count - 1
+              For j = 0 To xnl(i).Attributes.Count - 1
+                m_sRows(j, i) = xnl(i).Attributes("c" & j.ToString).Value
+              Next
+            Next
+        End Select
+      Next
+    Catch ex As Exception
+      Reset()
+      Throw
+    End Try
+  End Sub
+  ''' <summary>
   ''' Runs the search and keeps one page of it. Argument errors throw. Anything failing later,
   ''' including a missing web client URL, is reported through Status with all other fields cleared.
   ''' </summary>
