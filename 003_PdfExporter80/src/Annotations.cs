@@ -85,7 +85,7 @@ namespace PdfExporter80
                 // transformed rectangle. Text and style come from the property map.
                 Rectangle r = coord.TransformToPdf((ILFRectangle)anot.Rectangle);
                 PdfAnnotation annot = new PdfAnnotation(writer, r);
-                annot.Put(PdfName.SUBTYPE, new PdfName("FreeText"));
+                annot.Put(PdfName.Subtype, new PdfName("FreeText"));
                 new PdfExporter80.Util.LfAnnotationPropertyMap(annot, (object) anot).LfToPdf(coord);
                 writer.AddAnnotation(annot);
             }
@@ -97,7 +97,7 @@ namespace PdfExporter80
             {
                 Rectangle r = coord.TransformToPdf((ILFRectangle)anot.Rectangle);
                 PdfAnnotation annot = new PdfAnnotation(writer, r);
-                annot.Put(PdfName.SUBTYPE, new PdfName("FreeText"));
+                annot.Put(PdfName.Subtype, new PdfName("FreeText"));
                 new PdfExporter80.Util.LfAnnotationPropertyMap(annot, (object)anot).LfToPdf(coord);
                 writer.AddAnnotation(annot);
             }
@@ -179,7 +179,7 @@ namespace PdfExporter80
                           r,
                           anot.Comment,
                           ms.ToArray(),
-                          null,
+                          anot.Filename,
                           anot.Filename);
 
                     new PdfExporter80.Util.LfAnnotationPropertyMap(annot, (object)anot).LfToPdf(coords);;
@@ -249,8 +249,8 @@ namespace PdfExporter80
                 Rectangle r = new Rectangle(minX, minY, maxX, maxY);
 
                 PdfAnnotation annot = new PdfAnnotation(writer, r);
-                annot.Put(PdfName.SUBTYPE, PdfName.INK);
-                annot.Put(PdfName.INKLIST, arr);
+                annot.Put(PdfName.Subtype, PdfName.Ink);
+                annot.Put(PdfName.Inklist, arr);
 
                 new PdfExporter80.Util.LfAnnotationPropertyMap(annot, (object)anot).LfToPdf(coords);
                 writer.AddAnnotation(annot);
@@ -293,8 +293,8 @@ namespace PdfExporter80
                 Rectangle r = new Rectangle(minX, minY, maxX, maxY);
 
                 PdfAnnotation annot = new PdfAnnotation(writer, r);
-                annot.Put(PdfName.SUBTYPE, PdfName.INK);
-                annot.Put(PdfName.INKLIST, arr);
+                annot.Put(PdfName.Subtype, PdfName.Ink);
+                annot.Put(PdfName.Inklist, arr);
 
                 new PdfExporter80.Util.LfAnnotationPropertyMap(annot, (object)anot).LfToPdf(coords);
                 writer.AddAnnotation(annot);
@@ -497,7 +497,9 @@ namespace PdfExporter80
         {
             System.Drawing.Image img = StampMaker.GetImage(stamp);
 
-            Image itextImg = Image.GetInstance(img, ImageFormat.Png);
+            MemoryStream png = new MemoryStream();
+            img.Save(png, ImageFormat.Png);
+            Image itextImg = Image.GetInstance(png.ToArray());
 
             Rectangle r = coords.TransformToPdf((ILFRectangle)stamp.Rectangle);
 
@@ -545,7 +547,9 @@ namespace PdfExporter80
         {
             System.Drawing.Image img = StampMaker.GetImage(bmp);
 
-            iTextSharp.text.Image itextImg = iTextSharp.text.Image.GetInstance(img, ImageFormat.Png);
+            MemoryStream png = new MemoryStream();
+            img.Save(png, ImageFormat.Png);
+            iTextSharp.text.Image itextImg = iTextSharp.text.Image.GetInstance(png.ToArray());
 
             Rectangle r = coords.TransformToPdf((ILFRectangle)bmp.Rectangle);
 

@@ -106,7 +106,7 @@ namespace PdfExporter80
                 cb.SetTextMatrix(r.Left, y);
                 cb.SetFontAndSize(bf, r.Height);
                 int descend;
-                float textWidth = GetWordDimensions(word.Text, bf, out descend).width * r.Height;
+                float textWidth = GetWordDimensions(word.Text, bf, out descend).width * r.Height / 1000f;
                 // Stretches the glyphs so the invisible word spans the same width as the word in
                 // the image; e.g. 50 points of box over 40 points of text gives 125.
                 float hs = r.Width * 100 / textWidth;

@@ -100,7 +100,7 @@ namespace PdfExporter80
 
         private static XmpArray SingleString(string s)
         {
-            return new XmpArray(XmpArray.BAG){s};
+            return new XmpArray(XmpArray.UNORDERED){s};
         }
     }
     class PdfXmpReader
@@ -116,11 +116,11 @@ namespace PdfExporter80
             PdfDictionary catalog = reader.Catalog;
 
 
-            PRStream stream = (PRStream)PdfReader.GetPdfObject(catalog.Get(PdfName.METADATA));
+            PrStream stream = (PrStream)PdfReader.GetPdfObject(catalog.Get(PdfName.Metadata));
             if (stream != null)
             {
 
-                byte[] data = PdfReader.GetStreamBytes((PRStream)PdfReader.GetPdfObject(catalog.Get(PdfName.METADATA)));
+                byte[] data = PdfReader.GetStreamBytes((PrStream)PdfReader.GetPdfObject(catalog.Get(PdfName.Metadata)));
                 string s = new string(System.Text.Encoding.UTF8.GetChars(data));
                 System.Diagnostics.Debug.Write(s);
 

@@ -45,7 +45,7 @@ namespace PdfExporter80
                         // Lf_Solid_6. For example, 3 selects Lf_Solid_3.
                         if (penwidth > 0 && penwidth <= 6)
                         {
-                            result = (LFSO80Lib.Line_Style[])(new LFSO80Lib.Line_Style[]{
+                            result = (new LFSO80Lib.Line_Style[]{
                             LFSO80Lib.Line_Style.Lf_Solid_1,
                             LFSO80Lib.Line_Style.Lf_Solid_2,
                             LFSO80Lib.Line_Style.Lf_Solid_3,

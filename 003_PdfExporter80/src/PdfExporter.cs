@@ -97,10 +97,10 @@ namespace PdfExporter80
                     //scale the image down based on original DPI
                     pageImage.SetAbsolutePosition(0, 0);
                     // Turns pixels into points. Example: at 300 dpi, 72/300*100 = 24%, so 2550 px
-                    // becomes 612 pt.
+                    // becomes 612 pt. DpiX and DpiY are whole numbers, so the division is in float.
                     pageImage.ScalePercent(
-                        72 / pageImage.DpiX * 100,
-                        72 / pageImage.DpiY * 100);
+                        72f / pageImage.DpiX * 100,
+                        72f / pageImage.DpiY * 100);
 
                     // The first exported page sets the size the document opens with. Each later
                     // page gets its own size before NewPage.
@@ -147,9 +147,9 @@ namespace PdfExporter80
             // If no page gave an image, an empty Letter-size document is still produced so the
             // caller gets a valid PDF.
             if (document == null)
-                document = CreateDocument(iTextSharp.text.PageSize.LETTER, pdfStream, out writer);
+                document = CreateDocument(iTextSharp.text.PageSize.Letter, pdfStream, out writer);
 
-            if (m_options.MetadataOptions != MetadataOptions.None)
+            if (m_options.MetadataOptions != MetaDataOptions.None)
             {
                 PdfXmpWriter xmpWriter = new PdfXmpWriter(writer);
                 xmpWriter.WriteXmpData(doc, m_options.MetadataOptions);

@@ -67,7 +67,8 @@ namespace PdfExporter80
         public PKCS12Signer(Stream keystoreStream, string password)
         {
             // The password cannot be null here, because ToCharArray is called on it.
-            m_store = new Pkcs12Store(keystoreStream, password.ToCharArray());
+            m_store = new Pkcs12StoreBuilder().Build();
+            m_store.Load(keystoreStream, password.ToCharArray());
         }
 
         /// <summary>
@@ -97,12 +98,12 @@ namespace PdfExporter80
                         
             var pk = m_store.GetKey(alias).Key;
             X509CertificateEntry[] ce = m_store.GetCertificateChain(alias);
-            X509Certificate[] chain = new X509Certificate[ce.Length];
+            Org.BouncyCastle.X509.X509Certificate[] chain = new Org.BouncyCastle.X509.X509Certificate[ce.Length];
             for (int k = 0; k < ce.Length; ++k)
                 chain[k] = ce[k].Certificate;
 
             // The key and the chain both come from the same alias.
-            appearance.SetCrypto(pk, chain, null, PdfSignatureAppearance.SELF_SIGNED);
+            appearance.SetCrypto(pk, chain, null, PdfSignatureAppearance.SelfSigned);
             appearance.Reason = SignatureReason;
             appearance.Location = SignatureLocation;
 
@@ -140,7 +141,7 @@ namespace PdfExporter80
 
             X509CertificateParser parser = new X509CertificateParser();
             // Only the end certificate goes into the chain given to iTextSharp.
-            X509Certificate[] chain = new X509Certificate[1] { parser.ReadCertificate(cert.RawData) };
+            Org.BouncyCastle.X509.X509Certificate[] chain = new Org.BouncyCastle.X509.X509Certificate[1] { parser.ReadCertificate(cert.RawData) };
                         
             PdfReader reader = new PdfReader(sourceFile);
             PdfStamper stamper = PdfStamper.CreateSignature(reader, destinationFile, '\0');
@@ -148,7 +149,7 @@ namespace PdfExporter80
 
             // A null key with WINCER_SIGNED means the signature bytes are made outside iTextSharp
             // and handed to Close below.
-            appearance.SetCrypto(null, chain, null, PdfSignatureAppearance.WINCER_SIGNED);
+            appearance.SetCrypto(null, chain, null, PdfSignatureAppearance.WincerSigned);
             appearance.Reason = SignatureReason;
             appearance.Location = SignatureLocation;
 
@@ -163,20 +164,20 @@ namespace PdfExporter80
             appearance.Render = PdfSignatureAppearance.SignatureRender.NameAndDescription; //need for auto sig validation for iTextSharp
 
             // extra code needed to display correct Name, Reason, and Location in Adobe
-            PdfSignature dic = new PdfSignature(PdfName.ADOBE_PPKMS, PdfName.ADBE_PKCS7_SHA1);
+            PdfSignature dic = new PdfSignature(PdfName.AdobePpkms, PdfName.AdbePkcs7Sha1);
             
             dic.Date = new PdfDate(appearance.SignDate);
-            dic.Name = PdfPKCS7.GetSubjectFields(chain[0]).GetField("CN");
+            dic.Name = PdfPkcs7.GetSubjectFields(chain[0]).GetField("CN");
             if (appearance.Reason != null)
                dic.Reason = appearance.Reason;
             if (appearance.Location != null)
                dic.Location = appearance.Location;
              appearance.CryptoDictionary = dic;
 
-            // calculate size of PdfPKCS7 object as 2 * Contents + 2
+            // calculate size of PdfPkcs7 object as 2 * Contents + 2
             int estimatedSize = 4000;
-            var exclIntervals = new System.Collections.Hashtable();
-            exclIntervals[PdfName.CONTENTS] = estimatedSize * 2 + 2;
+            var exclIntervals = new System.util.NullValueDictionary<PdfName, int>();
+            exclIntervals[PdfName.Contents] = estimatedSize * 2 + 2;
             // After PreClose the byte ranges are fixed, and RangeStream gives every byte except
             // the reserved /Contents.
             appearance.PreClose(exclIntervals);
@@ -207,7 +208,7 @@ namespace PdfExporter80
             Array.Copy(encodedSig, 0, padded, 0, encodedSig.Length);
 
             var dic2 = new PdfDictionary();
-            dic2.Put(PdfName.CONTENTS, new PdfString(padded).SetHexWriting(true));
+            dic2.Put(PdfName.Contents, new PdfString(padded).SetHexWriting(true));
 
             appearance.Close(dic2);  //close the document
 

@@ -11,12 +11,13 @@ using System.Xml;
 
 namespace LFSO80Lib
 {
+    // Sticky notes, lines, attachments, stamps and bitmaps have no Opacity: PdfExporter80 writes CA
+    // only for the types that have it, and reads a Text annotation without CA as a sticky note.
     public class LFAnnotation
     {
         public Annotation_Type Type { get; internal set; }
         public int ID { get; internal set; }
         public DateTime LastModified { get; internal set; } = DateTime.Now;
-        public short Opacity { get; set; } = 100;
         public string Comment { get; set; }
 
         internal static LFAnnotation Create(Annotation_Type type)
@@ -79,6 +80,7 @@ namespace LFSO80Lib
     /// <summary>Highlights, redactions, strikeouts, underlines and burst markers: rectangles, 1-based, and a text range.</summary>
     public class LFLinkedAnnotation : LFAnnotation, ILFLinkedAnnotation
     {
+        public short Opacity { get; set; } = 100;
         private readonly List<LFRectangle> m_rects = new List<LFRectangle>();
         public uint Color { get; set; }
         public int Start { get; set; }
@@ -138,6 +140,7 @@ namespace LFSO80Lib
 
     public class LFTextboxAnnotation : LFAnnotation, ILFTextboxAnnotation
     {
+        public short Opacity { get; set; } = 100;
         public ILFRectangle Rectangle { get; } = new LFRectangle();
         public short Thickness { get; set; }
         public Line_Style LineStyle { get; set; }
@@ -215,6 +218,7 @@ namespace LFSO80Lib
 
     public class LFRectangleAnnotation : LFAnnotation, ILFRectangleAnnotation
     {
+        public short Opacity { get; set; } = 100;
         public ILFRectangle Rectangle { get; } = new LFRectangle();
         public short Thickness { get; set; }
         public Line_Style LineStyle { get; set; }
@@ -232,6 +236,7 @@ namespace LFSO80Lib
     /// <summary>Enumerates its points; a null between two points breaks the stroke.</summary>
     public class LFVectorAnnotation : LFAnnotation, ILFVectorAnnotation
     {
+        public short Opacity { get; set; } = 100;
         private readonly List<LFPoint> m_points = new List<LFPoint>();
         public uint Color { get; set; }
         public short Thickness { get; set; }

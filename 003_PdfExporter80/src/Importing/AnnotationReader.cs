@@ -18,7 +18,7 @@ namespace PdfExporter80.Importing
         /// added as combined burst markers after the loop. Any annotation subtype this method does
         /// not handle makes it throw.
         /// </summary>
-        public void AddAnnotationsToPage(ArrayList pageAnnotations, ILFPage page, PdfDictionary pageDict, Image pageImage)
+        public void AddAnnotationsToPage(IList<PdfObject> pageAnnotations, ILFPage page, PdfDictionary pageDict, Image pageImage)
         {
             MultipartAnnotationCollector multipartAnnotationCollector = new MultipartAnnotationCollector();
             
@@ -29,15 +29,15 @@ namespace PdfExporter80.Importing
             foreach (PdfObject annotRef in pageAnnotations)
             {
                 PdfDictionary annot = (PdfDictionary)PdfReader.GetPdfObject(annotRef);
-                PdfObject subtype = annot.Get(PdfName.SUBTYPE);
-                PdfArray rect = (PdfArray)annot.Get(PdfName.RECT);
+                PdfObject subtype = annot.Get(PdfName.Subtype);
+                PdfArray rect = (PdfArray)annot.Get(PdfName.Rect);
                 ILFAttachmentAnnotation attachmentAnnotation = null;
                 byte[] attachmentAnnotationStream = null;
                 LfAnnotationWrapper lfAnnotation = null;
 
                 // A text annotation with no CA entry becomes a sticky note. With a CA entry it
                 // becomes a textbox when there is no AP entry and a callout when there is one.
-                if (subtype.Equals(PdfName.TEXT))
+                if (subtype.Equals(PdfName.Text))
                 {
                     // sticky note
                     if(annot.Get(PdfName.CA) == null)
@@ -46,7 +46,7 @@ namespace PdfExporter80.Importing
                         lfAnnotation = new LfAnnotationWrapper(note);
 
                     }
-                    else if(annot.Get(PdfName.AP) == null)
+                    else if(annot.Get(PdfName.Ap) == null)
                     {
                         ILFTextboxAnnotation textbox = (ILFTextboxAnnotation)page.AddAnnotation(Annotation_Type.Lf_Textbox);
                         lfAnnotation = new LfAnnotationWrapper(textbox);
@@ -61,15 +61,15 @@ namespace PdfExporter80.Importing
                         converter.TransformFromPdf((ILFRectangle)callout.Rectangle, rect);
                     }
                 }
-                else if(subtype.Equals(PdfName.FILEATTACHMENT))
+                else if(subtype.Equals(PdfName.Fileattachment))
                 {
                     // embedded object
 
-                    PdfDictionary fs = (PdfDictionary)PdfReader.GetPdfObject(annot.Get(PdfName.FS));
+                    PdfDictionary fs = (PdfDictionary)PdfReader.GetPdfObject(annot.Get(PdfName.Fs));
                     // The file name is taken as the F entry of the file specification.
                     String file = fs.Get(PdfName.F).ToString();
                     PdfDictionary ef = (PdfDictionary)PdfReader.GetPdfObject(fs.Get(PdfName.EF));
-                    PRStream stream = (PRStream)PdfReader.GetPdfObject(ef.Get(PdfName.F));
+                    PrStream stream = (PrStream)PdfReader.GetPdfObject(ef.Get(PdfName.F));
                     // The attachment bytes are read now but written only after page.Update further
                     // down.
                     attachmentAnnotationStream = PdfReader.GetStreamBytes(stream);
@@ -79,16 +79,16 @@ namespace PdfExporter80.Importing
 
                     lfAnnotation = new LfAnnotationWrapper(attachmentAnnotation);
                 }
-                else if(subtype.Equals(PdfName.STAMP))
+                else if(subtype.Equals(PdfName.Stamp))
                 {
                     // stamp or bitmap
                     if (!debug)
                     {
                         // parse the appearance stream which describes the bitmap
-                        PdfDictionary ap = (PdfDictionary)PdfReader.GetPdfObject(annot.Get(PdfName.AP));
-                        PRStream n = (PRStream)PdfReader.GetPdfObject(ap.Get(PdfName.N));
-                        PdfDictionary appearanceResources = (PdfDictionary)PdfReader.GetPdfObject(n.Get(PdfName.RESOURCES));
-                        PdfDictionary images = (PdfDictionary)PdfReader.GetPdfObject(appearanceResources.Get(PdfName.XOBJECT));
+                        PdfDictionary ap = (PdfDictionary)PdfReader.GetPdfObject(annot.Get(PdfName.Ap));
+                        PrStream n = (PrStream)PdfReader.GetPdfObject(ap.Get(PdfName.N));
+                        PdfDictionary appearanceResources = (PdfDictionary)PdfReader.GetPdfObject(n.Get(PdfName.Resources));
+                        PdfDictionary images = (PdfDictionary)PdfReader.GetPdfObject(appearanceResources.Get(PdfName.Xobject));
                         byte[] contents = PdfReader.GetStreamBytes(n);
 
                         List<Bitmap> appearanceStreamImages = ContentParser.ExtractBitmaps(images, contents);
@@ -102,10 +102,10 @@ namespace PdfExporter80.Importing
                         // whichever colour is not white; black is used if both are white.
                         if (bitmapColors.Count == 2)
                         {
-                            Color c = Color.BLACK;
-                            foreach (Color color in bitmapColors)
+                            BaseColor c = BaseColor.Black;
+                            foreach (BaseColor color in bitmapColors)
                             {
-                                if (!color.Equals(Color.WHITE))
+                                if (!color.Equals(BaseColor.White))
                                 {
                                     c = color;
                                     break;
@@ -127,11 +127,11 @@ namespace PdfExporter80.Importing
                         }
                     }
                 }
-                else if (subtype.Equals(PdfName.SQUARE) || subtype.Equals(PdfName.CIRCLE))
+                else if (subtype.Equals(PdfName.Square) || subtype.Equals(PdfName.Circle))
                 {
                     // A square or circle with no BORDER entry counts as one part of a burst
                     // marker. It is collected and skips the common handling below.
-                    if (annot.Get(PdfName.BORDER) == null)
+                    if (annot.Get(PdfName.Border) == null)
                     {
                         // this is a burst:redaction marker part of a multi-part entity
                         multipartAnnotationCollector.AddAnnotation(annot);
@@ -145,7 +145,7 @@ namespace PdfExporter80.Importing
                         converter.TransformFromPdf((ILFRectangle)rectAnnot.Rectangle, rect);
                     }
                 }
-                else if (subtype.Equals(PdfName.LINE))
+                else if (subtype.Equals(PdfName.Line))
                 {
                     ILFLineAnnotation line = (ILFLineAnnotation)page.AddAnnotation(Annotation_Type.Lf_Line);
                     lfAnnotation = new LfAnnotationWrapper(line);
@@ -158,11 +158,11 @@ namespace PdfExporter80.Importing
                     l.ArrayList.RemoveAt(0);
                     converter.TransformFromPdf((ILFPoint)line.EndPosition, l);
                 }
-                else if (subtype.Equals(PdfName.INK))
+                else if (subtype.Equals(PdfName.Ink))
                 {
                     ILFVectorAnnotation ink = (ILFVectorAnnotation)page.AddAnnotation(Annotation_Type.Lf_Vector);
                     lfAnnotation = new LfAnnotationWrapper(ink);
-                    PdfArray inklist = (PdfArray)PdfReader.GetPdfObject(annot.Get(PdfName.INKLIST));
+                    PdfArray inklist = (PdfArray)PdfReader.GetPdfObject(annot.Get(PdfName.Inklist));
                     for (int polyline = 0; polyline < inklist.ArrayList.Count; polyline++)
                     {
                         // AddBreak separates the polylines, so the first one does not get one.
@@ -181,21 +181,21 @@ namespace PdfExporter80.Importing
                         }
                     }
                 }
-                else if (subtype.Equals(PdfName.STRIKEOUT))
+                else if (subtype.Equals(PdfName.Strikeout))
                 {
                     ILFLinkedAnnotation strikeout = (ILFLinkedAnnotation)page.AddAnnotation(Annotation_Type.Lf_StrikeThrough);
                     lfAnnotation = new LfAnnotationWrapper(strikeout);
-                    PdfArray quadpoints = (PdfArray)annot.Get(PdfName.QUADPOINTS);
+                    PdfArray quadpoints = (PdfArray)annot.Get(PdfName.Quadpoints);
                     foreach (Rectangle rect2 in Annotations.FromQuadPoints(quadpoints))
                     {
                         converter.TransformFromPdf((ILFRectangle)strikeout.AddRectangle(), (PdfArray)new PdfRectangle(rect2));
                     }
                 }
-                else if (subtype.Equals(PdfName.UNDERLINE))
+                else if (subtype.Equals(PdfName.Underline))
                 {
                     ILFLinkedAnnotation underline = (ILFLinkedAnnotation)page.AddAnnotation(Annotation_Type.Lf_Underline);
                     lfAnnotation = new LfAnnotationWrapper(underline);
-                    PdfArray quadpoints = (PdfArray)annot.Get(PdfName.QUADPOINTS);
+                    PdfArray quadpoints = (PdfArray)annot.Get(PdfName.Quadpoints);
                     foreach (Rectangle rect2 in Annotations.FromQuadPoints(quadpoints))
                     {
                         converter.TransformFromPdf((ILFRectangle)underline.AddRectangle(), (PdfArray)new PdfRectangle(rect2));
@@ -252,7 +252,7 @@ namespace PdfExporter80.Importing
 
                 foreach (PdfDictionary markerPart in multipartEntity)
                 {
-                    converter.TransformFromPdf((ILFRectangle)burst.AddRectangle(), (PdfArray)markerPart.Get(PdfName.RECT));
+                    converter.TransformFromPdf((ILFRectangle)burst.AddRectangle(), (PdfArray)markerPart.Get(PdfName.Rect));
                 }
             }
    

@@ -32,10 +32,10 @@ namespace PdfExporter80.Importing
         public static List <ShownText> ExtractText(PdfReader reader, PdfDictionary pageDict) 
         {
             //get the xref to the pdf stream
-            PdfIndirectReference xref = (PdfIndirectReference)pageDict.Get(PdfName.CONTENTS);
+            PdfIndirectReference xref = (PdfIndirectReference)pageDict.Get(PdfName.Contents);
             // The Contents entry must be a single indirect reference to one stream; a direct array
             // of streams would fail this cast.
-            PRStream contentstream = (PRStream)reader.GetPdfObject(xref.Number);
+            PrStream contentstream = (PrStream)reader.GetPdfObject(xref.Number);
 
             //get the content stream itself
             byte[] contentBytes = PdfReader.GetStreamBytes(contentstream);
@@ -50,14 +50,14 @@ namespace PdfExporter80.Importing
         {
             // Only a single content stream is read; the cast throws when Contents is an array of
             // streams.
-            PRStream contentstream = (PRStream)PdfReader.GetPdfObject(pageDict.Get(PdfName.CONTENTS));
+            PrStream contentstream = (PrStream)PdfReader.GetPdfObject(pageDict.Get(PdfName.Contents));
             byte[] contentBytes = PdfReader.GetStreamBytes(contentstream);
 
             //get the resources dict for the context.
-            PdfDictionary resources = (PdfDictionary)PdfReader.GetPdfObject(pageDict.Get(PdfName.RESOURCES));
+            PdfDictionary resources = (PdfDictionary)PdfReader.GetPdfObject(pageDict.Get(PdfName.Resources));
 
             //get the dictionary of XObjects for the resources dict.
-            PdfDictionary xobj = (PdfDictionary)PdfReader.GetPdfObject(resources.Get(PdfName.XOBJECT));
+            PdfDictionary xobj = (PdfDictionary)PdfReader.GetPdfObject(resources.Get(PdfName.Xobject));
 
 
             // Only images that the content stream draws are returned, matched by their XObject
@@ -101,40 +101,40 @@ namespace PdfExporter80.Importing
                         PdfDictionary objDict = (PdfDictionary)PdfReader.GetPdfObject(obj);
                         // Form XObjects and other subtypes are skipped; only Image XObjects are
                         // converted.
-                        PdfName subType = (PdfName)PdfReader.GetPdfObject(objDict.Get(PdfName.SUBTYPE));
-                        if (PdfName.IMAGE.Equals(subType))
+                        PdfName subType = (PdfName)PdfReader.GetPdfObject(objDict.Get(PdfName.Subtype));
+                        if (PdfName.Image.Equals(subType))
                         {
 
                             // A filter given as an array rather than a single name fails this
                             // cast.
-                            PdfName filter = (PdfName)objDict.Get(PdfName.FILTER);
+                            PdfName filter = (PdfName)objDict.Get(PdfName.Filter);
                             //first separate the height, width, bit-depth and color mode values
                             //these need to be provided in the tiff file so you know how to interperet the raw bitmap
-                            int height = GetImageDimension(objDict, PdfName.HEIGHT);
-                            int width = GetImageDimension(objDict, PdfName.WIDTH);
+                            int height = GetImageDimension(objDict, PdfName.Height);
+                            int width = GetImageDimension(objDict, PdfName.Width);
                             MemoryStream tiff = new MemoryStream();
 
                             // CCITT data is Group 4 decoded into a one-bit-per-pixel buffer before
                             // it is written out.
-                            if (PdfName.CCITTFAXDECODE.Equals(filter))
+                            if (PdfName.Ccittfaxdecode.Equals(filter))
                             {
 
 
                                 //Perform the decode
-                                byte[] data = PdfReader.GetStreamBytesRaw((PRStream)objDict);
+                                byte[] data = PdfReader.GetStreamBytesRaw((PrStream)objDict);
                                 // Each row is padded to a whole byte, e.g. width 1700 gives 213
                                 // bytes per row.
                                 byte[] bmpData = AllocateBitonalBuffer(width, height);
-                                new TIFFFaxDecoder(1, width, height).DecodeT6(bmpData, data, 0, height, 0);
+                                new TiffFaxDecoder(1, width, height).DecodeT6(bmpData, data, 0, height, 0);
                                 int components = 1;
                                 // One component marks the buffer as bitonal.
                                 new Bitmap(width, height, components, bmpData).WriteBitmap(sizeAndPosition, tiff);
                             }
-                            else if (PdfName.DCTDECODE.Equals(filter))
+                            else if (PdfName.Dctdecode.Equals(filter))
                             {
                                 // JPEG data is passed through undecoded and wrapped in a TIFF
                                 // header.
-                                byte[] imgdata = PdfReader.GetStreamBytesRaw((PRStream)objDict);
+                                byte[] imgdata = PdfReader.GetStreamBytesRaw((PrStream)objDict);
                                 // This value is not used by the TIFF writer.
                                 int components = 8;
                                 Util.Tiff.MakeTiffJpeg(objDict, imgdata, tiff);
@@ -144,8 +144,8 @@ namespace PdfExporter80.Importing
 
                                 // Other filters are fully decoded by iTextSharp so the raw pixels
                                 // reach the bitmap.
-                                byte[] imgdata = PdfReader.GetStreamBytes((PRStream)objDict);
-                                int bitsPerComponent = int.Parse(objDict.Get(PdfName.BITSPERCOMPONENT).ToString());
+                                byte[] imgdata = PdfReader.GetStreamBytes((PrStream)objDict);
+                                int bitsPerComponent = int.Parse(objDict.Get(PdfName.Bitspercomponent).ToString());
                                 // Treats the image as three colour channels, e.g. 8 bits per
                                 // component gives 24.
                                 int components = bitsPerComponent * 3;
@@ -192,29 +192,29 @@ namespace PdfExporter80.Importing
 
                         //check that the object is an image and get its object data            
                         PdfDictionary objDict = (PdfDictionary)PdfReader.GetPdfObject(obj);
-                        PdfName subType = (PdfName)PdfReader.GetPdfObject(objDict.Get(PdfName.SUBTYPE));
-                        if (PdfName.IMAGE.Equals(subType))
+                        PdfName subType = (PdfName)PdfReader.GetPdfObject(objDict.Get(PdfName.Subtype));
+                        if (PdfName.Image.Equals(subType))
                         {
 
-                            PdfName filter = (PdfName)objDict.Get(PdfName.FILTER);
+                            PdfName filter = (PdfName)objDict.Get(PdfName.Filter);
                            
-                                int height = GetImageDimension(objDict, PdfName.HEIGHT);
-                                int width = GetImageDimension(objDict, PdfName.WIDTH);
-                            if (PdfName.CCITTFAXDECODE.Equals(filter))
+                                int height = GetImageDimension(objDict, PdfName.Height);
+                                int width = GetImageDimension(objDict, PdfName.Width);
+                            if (PdfName.Ccittfaxdecode.Equals(filter))
                             {
 
                                     //Perform the decode
-                                    byte[] data = PdfReader.GetStreamBytesRaw((PRStream)objDict);
+                                    byte[] data = PdfReader.GetStreamBytesRaw((PrStream)objDict);
                                     byte[] bmpData = AllocateBitonalBuffer(width, height);
-                                    new TIFFFaxDecoder(1, width, height).DecodeT6(bmpData, data, 0, height, 0);
+                                    new TiffFaxDecoder(1, width, height).DecodeT6(bmpData, data, 0, height, 0);
                                     int components = 1;
                                     results.Add( new Bitmap(width, height, components, bmpData));
                             }
                             else
                             {
 
-                                byte[] imgdata = PdfReader.GetStreamBytes((PRStream)objDict);
-                                int bitsPerComponent = int.Parse(objDict.Get(PdfName.BITSPERCOMPONENT).ToString());
+                                byte[] imgdata = PdfReader.GetStreamBytes((PrStream)objDict);
+                                int bitsPerComponent = int.Parse(objDict.Get(PdfName.Bitspercomponent).ToString());
                                 int components = bitsPerComponent * 3;
                                 results.Add(new Bitmap(width, height, components, imgdata));
                             }
@@ -258,7 +258,7 @@ namespace PdfExporter80.Importing
             List<DrawnImage> images = new List<DrawnImage>();
 
             //get a tokeniser on the bytes of the content
-            PRTokeniser tokeniser = new PRTokeniser(contentstream);
+            PrTokeniser tokeniser = new PrTokeniser(contentstream);
             //create the stack for the tokens.
             List<string> stack = new List<string>();
             //create the array for the current transformation matrix.
@@ -271,7 +271,7 @@ namespace PdfExporter80.Importing
                     // if we find a keyword that is one of interest we process
                     //     if its an image we store the name and pos.
                     // else we store the keyword on the token stack.
-                    if (tokeniser.TokenType == PRTokeniser.TK_OTHER)
+                    if (tokeniser.TokenType == PrTokeniser.TK_OTHER)
                     {
                         if (tokeniser.StringValue == MODIFY_MATRIX)
                         {
@@ -312,11 +312,11 @@ namespace PdfExporter80.Importing
 
             // The resources must be a direct dictionary on the page; an indirect one fails this
             // cast.
-            PdfDictionary resources = (PdfDictionary)kid.Get(PdfName.RESOURCES);
-            PdfDictionary fontDict = (PdfDictionary)PdfReader.GetPdfObject(resources.Get(PdfName.FONT));
+            PdfDictionary resources = (PdfDictionary)kid.Get(PdfName.Resources);
+            PdfDictionary fontDict = (PdfDictionary)PdfReader.GetPdfObject(resources.Get(PdfName.Font));
             if (fontDict != null)
             {
-                foreach (System.Collections.DictionaryEntry entry in fontDict)
+                foreach (KeyValuePair<PdfName, PdfObject> entry in fontDict)
                 {
 
                     PdfName fontName = (PdfName)entry.Key;
@@ -326,15 +326,15 @@ namespace PdfExporter80.Importing
                         // fails.
                         PdfIndirectReference fontNum = (PdfIndirectReference)entry.Value;
                         PdfDictionary font = (PdfDictionary)reader.GetPdfObject(fontNum.Number);
-                        PdfName encoding = (PdfName)font.Get(PdfName.ENCODING);
+                        PdfName encoding = (PdfName)font.Get(PdfName.Encoding);
 
-                        PdfIndirectReference toUnicodeNum = (PdfIndirectReference)font.Get(PdfName.TOUNICODE);
+                        PdfIndirectReference toUnicodeNum = (PdfIndirectReference)font.Get(PdfName.Tounicode);
                         CMap map = null;
                         // Without a ToUnicode map the font falls back to its named encoding.
                         if (toUnicodeNum != null)
                         {
                             PdfStream toUnicode = (PdfStream)reader.GetPdfObject(toUnicodeNum.Number);
-                            byte[] cmapData = PdfReader.GetStreamBytes((PRStream)toUnicode);
+                            byte[] cmapData = PdfReader.GetStreamBytes((PrStream)toUnicode);
                             map = new CMap(cmapData);
                         }
 
@@ -357,7 +357,7 @@ namespace PdfExporter80.Importing
             List<ShownText> shownText = new List<ShownText>();
 
             //get a tokeniser on the bytes of the content
-            PRTokeniser tokeniser = new PRTokeniser(contentstream);
+            PrTokeniser tokeniser = new PrTokeniser(contentstream);
             //create the stack for the tokens.
             Stack<string> stack = new Stack<string>();
             //create the vars for the font information.
@@ -371,7 +371,7 @@ namespace PdfExporter80.Importing
                 // if we find a keyword that is one of interest we process
                 //     if we find the append operator we grab the topmost token as our string.
                 // else we store the keyword on the token stack.
-                if (tokeniser.TokenType == PRTokeniser.TK_OTHER)
+                if (tokeniser.TokenType == PrTokeniser.TK_OTHER)
                 {
 
                     string keyword = tokeniser.StringValue;

@@ -46,8 +46,8 @@ namespace PdfExporter80.Importing
                 }
 
                 PdfDictionary catalog = reader.Catalog;
-                PdfDictionary root = (PdfDictionary)PdfReader.GetPdfObject(catalog.Get(PdfName.PAGES));
-                PdfArray pageRefs = (PdfArray)root.Get(PdfName.KIDS);
+                PdfDictionary root = (PdfDictionary)PdfReader.GetPdfObject(catalog.Get(PdfName.Pages));
+                PdfArray pageRefs = (PdfArray)root.Get(PdfName.Kids);
                 // This indexes only the root's Kids array, so it assumes a flat page tree with
                 // page dictionaries directly in Kids.
                 for (int ii = 0; ii < reader.NumberOfPages; ii++)
@@ -116,7 +116,7 @@ namespace PdfExporter80.Importing
 
         private static void ImportAnnotations(ILFPage page, PdfDictionary pageDict, iTextSharp.text.Image pageImage)
         {
-            PdfArray annots = (PdfArray)PdfReader.GetPdfObject(pageDict.Get(PdfName.ANNOTS));
+            PdfArray annots = (PdfArray)PdfReader.GetPdfObject(pageDict.Get(PdfName.Annots));
             AnnotationReader annotationReader = new AnnotationReader();
             if (annots != null)
             {

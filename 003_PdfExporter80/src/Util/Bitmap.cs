@@ -66,7 +66,7 @@ namespace PdfExporter80.Util
                 int r = ms.ReadByte();
                 if (r == -1)
                     break;
-                Color color = new Color(r, g, b);
+                BaseColor color = new BaseColor(r, g, b);
                 // Color is used as a hashtable key, so duplicate colors are counted only once.
                 if (!hst.ContainsKey(color))
                     hst.Add(color, null);

@@ -19,8 +19,8 @@ namespace PdfExporter80.Util
 		private static PdfName OpenArrow  = new PdfName("OpenArrow");
 		private static PdfName ClosedArrow = new PdfName("ClosedArrow");
 		private static PdfName Butt       = new PdfName("Butt");
-		private static PdfName Circle     = PdfName.CIRCLE;
-		private static PdfName Square     = PdfName.SQUARE;
+		private static PdfName Circle     = PdfName.Circle;
+		private static PdfName Square     = PdfName.Square;
 		private static PdfName OpenReversed = new PdfName("ROpenArrow");
 		private static PdfName Slash      = new PdfName("Slash");
 
@@ -69,7 +69,7 @@ namespace PdfExporter80.Util
 				PdfArray borderArray = new PdfArray();
 				borderArray.Add(new PdfNumber(0));	// HorizontalCornerRadius
 				borderArray.Add(new PdfNumber(0));	// VerticalCornerRadius
-				m_annotDict.Put(PdfName.BORDER, borderArray);
+				m_annotDict.Put(PdfName.Border, borderArray);
 			}
 			else if (lfAnnotType == MyType.RECTANGLE)
 			{
@@ -87,7 +87,7 @@ namespace PdfExporter80.Util
 					borderArray.Add(new PdfNumber(0));	// VerticalCornerRadius
 				}
 
-				m_annotDict.Put(PdfName.BORDER, borderArray);
+				m_annotDict.Put(PdfName.Border, borderArray);
 			}
 
 			//不透明度
@@ -104,7 +104,7 @@ namespace PdfExporter80.Util
 			//線幅
 			if ((lfAnnotType & (MyType.TEXTBOX | MyType.LINE | MyType.RECTANGLE | MyType.POLYGON | MyType.CALLOUT | MyType.FREEHAND)) != 0)
 			{
-				PdfArray borderArray = (PdfArray)m_annotDict.Get(PdfName.BORDER);
+				PdfArray borderArray = (PdfArray)m_annotDict.Get(PdfName.Border);
 				// The stored thickness is scaled into PDF width by ThicknessConversion. A
 				// thickness of 8, for example, becomes a border width of 2.
 				borderArray.Add(new PdfNumber(m_wrapper.Thickness * ThicknessConversion));
@@ -115,7 +115,7 @@ namespace PdfExporter80.Util
 			{
 				LFSO80Lib.Line_Style lineStyle = m_wrapper.LineStyle;
 				
-				PdfArray borderArray = (PdfArray)m_annotDict.Get(PdfName.BORDER);
+				PdfArray borderArray = (PdfArray)m_annotDict.Get(PdfName.Border);
 				PdfArray dashArray = GetDashArray(lineStyle);
 				if (dashArray != null)
 				{
@@ -153,9 +153,9 @@ namespace PdfExporter80.Util
 				// Tf" at size 12.
 				PdfString ds = new PdfString(string.Format("{0} {1} {2} rg /helv {3} Tf", 
 					lineColor.ArrayList[0], lineColor.ArrayList[1],	lineColor.ArrayList[2], m_wrapper.TextSize));
-				m_annotDict.Put(PdfName.DA, ds);
+				m_annotDict.Put(PdfName.Da, ds);
 				ds = new PdfString(string.Format("font: Helvetica,sans-serif {0}pt; text-align:left; color:#000000", m_wrapper.TextSize));
-				m_annotDict.Put(PdfName.DS, ds);
+				m_annotDict.Put(PdfName.Ds, ds);
 
 				m_annotDict.Put(PdfName.C, ColorToFloat(m_wrapper.FillColor));
 			}
@@ -167,7 +167,7 @@ namespace PdfExporter80.Util
 			    (lfAnnotType == MyType.CALLOUT) ||
 				(lfAnnotType == MyType.TEXTBOX))
 			{
-				m_annotDict.Put(PdfName.CONTENTS, new PdfString(m_wrapper.Text));
+				m_annotDict.Put(PdfName.Contents, new PdfString(m_wrapper.Text));
 			}
 
 			//直線
@@ -287,7 +287,7 @@ namespace PdfExporter80.Util
 				LFSO80Lib.Line_Style lineStyle = LFSO80Lib.Line_Style.Line_Style_Solid;
 				// This assumes Border exists. A dictionary with neither BE nor Border reaches the
 				// Count check below with a null array.
-				PdfArray borderArray = (PdfArray)m_annotDict.Get(PdfName.BORDER);
+				PdfArray borderArray = (PdfArray)m_annotDict.Get(PdfName.Border);
 				PdfDictionary beDict = (PdfDictionary)m_annotDict.Get(new PdfName("BE"));
 				if (beDict != null)
 				{
@@ -346,7 +346,7 @@ namespace PdfExporter80.Util
 			/******** 線幅 ********/
 			if ((lfAnnotType & (MyType.TEXTBOX | MyType.LINE | MyType.RECTANGLE | MyType.POLYGON | MyType.CALLOUT | MyType.FREEHAND)) != 0)
 			{
-				PdfArray borderArray = (PdfArray)m_annotDict.Get(PdfName.BORDER);
+				PdfArray borderArray = (PdfArray)m_annotDict.Get(PdfName.Border);
 				// This reverses the width scaling and truncates to a whole number. A width of 2.1,
 				// for example, becomes 8.
 				int thickness = (int)(((PdfNumber)borderArray.ArrayList[2]).FloatValue / ThicknessConversion);
@@ -367,7 +367,7 @@ namespace PdfExporter80.Util
 			if (lfAnnotType == MyType.STICKYNOTE || lfAnnotType == MyType.CALLOUT ||
 				lfAnnotType == MyType.TEXTBOX)
 			{
-				m_wrapper.Text = m_annotDict.Get(PdfName.CONTENTS).ToString();
+				m_wrapper.Text = m_annotDict.Get(PdfName.Contents).ToString();
 			}
 
 			/******** 直線 ********/
@@ -382,17 +382,17 @@ namespace PdfExporter80.Util
 			if (lfAnnotType == MyType.RECTANGLE)
 			{
 				LFSO80Lib.Box_Style boxStyle = LFSO80Lib.Box_Style.Box_Rectangle;
-				PdfName subType = (PdfName)m_annotDict.Get(PdfName.SUBTYPE);
+				PdfName subType = (PdfName)m_annotDict.Get(PdfName.Subtype);
 				// Circle becomes Oval. Square with a non-zero horizontal radius becomes Rounded,
 				// otherwise Rectangle. Any other subtype keeps the Rectangle default.
-				if (PdfName.CIRCLE.Equals(subType))
+				if (PdfName.Circle.Equals(subType))
 				{
 					boxStyle = LFSO80Lib.Box_Style.Box_Oval;
 				}
-				else if (PdfName.SQUARE.Equals(subType))
+				else if (PdfName.Square.Equals(subType))
 				{
 					//BorderArrayのHorizontalCornersRaduiusとVerticalCornersRaduiusが0⇒矩形・他⇒角丸四角
-					PdfArray borderArray = (PdfArray)m_annotDict.Get(PdfName.BORDER);
+					PdfArray borderArray = (PdfArray)m_annotDict.Get(PdfName.Border);
 					PdfNumber hrad = (PdfNumber)borderArray.ArrayList[0];
 					
 					if (hrad.IntValue == 0)
@@ -441,7 +441,7 @@ namespace PdfExporter80.Util
 
 		}
 		/// <summary>
-		/// Any ending without a matching case, including None, maps to PdfName.NONE.
+		/// Any ending without a matching case, including None, maps to PdfName.None.
 		/// </summary>
 		private static PdfName GetEndingStyle(LFSO80Lib.Line_Ending endStyle)
 		{
@@ -457,7 +457,7 @@ namespace PdfExporter80.Util
 				case LFSO80Lib.Line_Ending.Line_Ending_Slash: return Slash;
 			}
 
-			return PdfName.NONE;
+			return PdfName.None;
 		}
 
 		/// <summary>

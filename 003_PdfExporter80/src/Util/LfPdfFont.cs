@@ -13,7 +13,7 @@ namespace PdfExporter80.Util
             m_map = map;
             
             //map the encoding to an encoding type the system can use..
-            if(PdfName.WIN_ANSI_ENCODING.Equals(encoding))
+            if(PdfName.WinAnsiEncoding.Equals(encoding))
             {
                 // Only WinAnsi and Identity-H are accepted; the constructor throws on anything
                 // else, including a missing encoding.

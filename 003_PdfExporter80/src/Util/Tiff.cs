@@ -30,8 +30,8 @@ namespace PdfExporter80.Util
         public static void MakeTiffJpeg(PdfDictionary decodeParams, byte[] jpegdata, Stream outStream)
         {
             // Rows and Columns are read from the image dictionary passed in.
-            int rows = int.Parse(decodeParams.Get(PdfName.ROWS).ToString());
-            int cols = int.Parse(decodeParams.Get(PdfName.COLUMNS).ToString());
+            int rows = int.Parse(decodeParams.Get(PdfName.Rows).ToString());
+            int cols = int.Parse(decodeParams.Get(PdfName.Columns).ToString());
 
 			/*
 			 * The file is written in little endian ("II") byte order.
