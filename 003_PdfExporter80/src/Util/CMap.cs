@@ -47,8 +47,8 @@ namespace PdfExporter80.Util
             try
             {
                 int uni;
-                // The search key is a single code; the comparer reports the stored range whose
-                // start matched, and the offset from that start is added to its Unicode value.
+                // The search key is a single code; the comparer reports the stored range that
+                // holds it, and the offset from that range's start is added to its Unicode value.
                 if (m_cmapData.TryGetValue(new CMapEndPoints(ch, ch), out uni))
                 {
                     if (realEndPoints == null)
@@ -105,12 +105,14 @@ namespace PdfExporter80.Util
         public event FoundMatchDelegate FoundMatch;
         
         /// <summary>
-        /// Only the start of each range is compared, so a lookup finds a range only when the code
-        /// equals a range start.
+        /// Ranges are ordered by their start; a single code compares equal to the range that holds
+        /// it, so a lookup finds the range of any code in it.
         /// </summary>
         public int Compare(CMapEndPoints x, CMapEndPoints y)
         {
             int result = x.Begin - y.Begin;
+            if ((x.Begin == x.End && x.Begin >= y.Begin && x.Begin <= y.End) || (y.Begin == y.End && y.Begin >= x.Begin && y.Begin <= x.End))
+                result = 0;
             if (result == 0)
             {
                 if (FoundMatch != null)
