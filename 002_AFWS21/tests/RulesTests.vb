@@ -82,9 +82,11 @@ Public Class RulesTests
         rq.WebClientProfile = sProfile
         rq.WebClientUrl = sUrl
         rq.WebLinkDatabaseId = 3
-        Dim rsp As New AfW21.ResponseObnevioSearch()
-        rsp.ProcessRequest(rq, cxn)
-        Return rsp
+        Dim rqs As New AfW21.Requests()
+        rqs.Add(rq)
+        Dim rsps As New AfW21.Responses()
+        rsps.ProcessRequests(rqs, cxn)
+        Return CType(rsps(rq.Guid.ToString("D")), AfW21.ResponseObnevioSearch)
     End Function
 
     <Fact>

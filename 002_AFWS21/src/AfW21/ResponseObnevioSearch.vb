@@ -196,9 +196,10 @@ Partial Friend Class ResponseObnevioSearch : Implements Response
       ProcessRequestHyperlinks(m_sColumns.GetUpperBound(0), 2, cxn)
       m_dTimeElapsed = Microsoft.VisualBasic.Timer - m_dTimeElapsed
     Catch ex As Exception
-      ' Reset also clears the Guid copied from the request, so an error response serializes an
-      ' empty Guid.
+      ' Reset clears every field; the request's Guid is copied again so that Responses can key the
+      ' error response by it.
       Reset()
+      m_gd = rq.Guid
       m_sta.Code = Status.StatusCodeEnum.Error
       m_sta.Error.SetException(ex)
     Finally
