@@ -54,10 +54,10 @@ namespace PdfExporter80.Tests
         [Fact]
         public void CurrentUserCertificateSignerSignsTheWholeFile()
         {
-            // Mono's current user store "MY": certmgr imports the certificate with its key into "My".
+            // Mono's current user store "MY", in a configuration folder of the test's own: certmgr
+            // imports the certificate with its key into "My".
+            Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", Path.Combine(Path.GetTempPath(), Path.GetRandomFileName()));
             string certs = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), ".mono", "certs");
-            foreach (string store in new[] { "My", "MY" })
-                if (Directory.Exists(Path.Combine(certs, store))) Directory.Delete(Path.Combine(certs, store), true);
             Process.Start(new ProcessStartInfo("certmgr", "-add -c -p secret My \"" + Path.Combine(Folder, "signer.p12") + "\"") { UseShellExecute = false, RedirectStandardOutput = true }).WaitForExit();
             Directory.CreateDirectory(Path.Combine(certs, "MY"));
             foreach (string cer in Directory.GetFiles(Path.Combine(certs, "My")))
