@@ -174,7 +174,7 @@ namespace PdfExporter80
                dic.Location = appearance.Location;
              appearance.CryptoDictionary = dic;
 
-            // calculate size of PdfPkcs7 object as 2 * Contents + 2
+            // calculate size of PdfPKCS7 object as 2 * Contents + 2
             int estimatedSize = 4000;
             var exclIntervals = new System.util.NullValueDictionary<PdfName, int>();
             exclIntervals[PdfName.Contents] = estimatedSize * 2 + 2;

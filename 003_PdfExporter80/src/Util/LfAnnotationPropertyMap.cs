@@ -441,7 +441,7 @@ namespace PdfExporter80.Util
 
 		}
 		/// <summary>
-		/// Any ending without a matching case, including None, maps to PdfName.None.
+		/// Any ending without a matching case, including None, maps to PdfName.NONE.
 		/// </summary>
 		private static PdfName GetEndingStyle(LFSO80Lib.Line_Ending endStyle)
 		{
