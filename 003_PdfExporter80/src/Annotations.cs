@@ -524,16 +524,16 @@ namespace PdfExporter80
                 r,
                 stamp.Comment, Guid.NewGuid().ToString());
 
-            // The appearance matches the image size with the image at its origin. The viewer
-            // scales that box onto the annotation rectangle, so the stamp fills r whatever the
-            // pixel size.
+            // The appearance matches the turned image's size with the image at its origin. The
+            // viewer scales that box onto the annotation rectangle, so the stamp fills r whatever
+            // the pixel size.
             itextImg.SetAbsolutePosition(0, 0);
 
             // Need to create a ful page, but leave the image in the lower left corner at 0, 0, to make it align
             // with the annot rect
             PdfAppearance app = writer.DirectContent.CreateAppearance(
-                itextImg.Width,
-                itextImg.Height);
+                itextImg.ScaledWidth,
+                itextImg.ScaledHeight);
             app.AddImage(itextImg);
             // Only the normal (N) appearance is set, so the same image is shown on rollover and
             // when pressed.

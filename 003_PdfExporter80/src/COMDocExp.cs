@@ -4,8 +4,8 @@ using DocumentProcessor80;
 namespace PdfExporter80
 {
     /// <summary>
-    /// Wraps one exporter object that is reused across calls, so settings from one export carry
-    /// into the next unless each call sets them again.
+    /// Wraps the exporter object; each call gets a new one, so no source pages or settings from
+    /// one export carry into the next.
     /// </summary>
     internal class COMDocExp
     {
@@ -42,11 +42,11 @@ namespace PdfExporter80
         {
             ILFDocumentPages pages = (ILFDocumentPages)doc.Pages;
             pages.MarkPageByIndex(pageNum);
+            m_docExp = new DocumentExporterClass();
             m_docExp.AddSourcePages(pages);
             m_docExp.BlackoutRedactions = applyRedaction;
             m_docExp.Format = format;
-            // Copied on every export, so a null watermark is passed through as null rather than
-            // leaving a previous value.
+            // A null watermark is passed through as null.
             m_docExp.WatermarkText = m_watermarkText;
             m_docExp.Annotate = applyAnnotations;
 

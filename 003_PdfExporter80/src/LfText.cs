@@ -255,12 +255,12 @@ namespace PdfExporter80
 
                 // A word is pulled to a neighbour's size only when within one point of it and that
                 // size is more common on the page.
-                if (hasRight && Math.Abs(word.FontSize - prev.FontSize) <= 1 &&
+                if (hasLeft && Math.Abs(word.FontSize - prev.FontSize) <= 1 &&
                     fontFreq[word.FontSize] < fontFreq[prev.FontSize])
                 {
                     word.FontSize = prev.FontSize;
                 }
-                else if (hasLeft && Math.Abs(word.FontSize - next.FontSize) <= 1)
+                else if (hasRight && Math.Abs(word.FontSize - next.FontSize) <= 1)
                     if (fontFreq[word.FontSize] < fontFreq[next.FontSize])
                         word.FontSize = next.FontSize;
             }

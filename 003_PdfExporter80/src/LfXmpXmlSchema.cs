@@ -131,13 +131,12 @@ namespace PdfExporter80
                     if (xmlReader.Name == "dc:title" && xmlReader.NodeType == XmlNodeType.Element)
                     {
                         // Skips forward to the first list item of the title and reads its text as
-                        // the name.
-                        while (xmlReader.Name != "rdf:li")
+                        // the name; a title with no list item leaves the name as it is.
+                        if (xmlReader.ReadToDescendant("rdf:li"))
                         {
                             xmlReader.Read();
+                            originalName = xmlReader.ReadString();
                         }
-                        xmlReader.Read();
-                        originalName = xmlReader.ReadString();
                     }
                     else if (xmlReader.Name == "lf:FieldValue" && xmlReader.NodeType == XmlNodeType.Element)
                     {

@@ -124,20 +124,22 @@ namespace PdfExporter80
     internal class WindowsCertSigner : PdfSigner
     {
         /// <summary>
-        /// Signs the PDF source document using the first certificate in the store, and writes it out to the destination document
+        /// Signs the PDF source document using the first certificate in the store that can sign, and writes it out to the destination document
         /// </summary>
         public override void Sign(Stream sourceFile, Stream destinationFile)
         {
             // Uses the default store (the current user's My store) and takes the first
-            // certificate. An empty store throws here.
+            // certificate with a private key whose key usage, if it has one, allows signing. A
+            // store with no such certificate throws here.
             X509Store store = new X509Store();
             store.Open(OpenFlags.ReadOnly);
-            X509Certificate2 cert = store.Certificates[0];
+            X509Certificate2 cert = store.Certificates.Cast<X509Certificate2>().First(c => c.HasPrivateKey
+                && c.Extensions.OfType<X509KeyUsageExtension>().All(u => (u.KeyUsages & (X509KeyUsageFlags.DigitalSignature | X509KeyUsageFlags.NonRepudiation)) != 0));
 
-            AsymmetricAlgorithm baseKey = cert.PrivateKey;
-            // The cast fails unless the certificate has an RSA private key it can reach. The key
-            // itself is never passed on; SignMsg signs with the certificate.
-            RSACryptoServiceProvider key = (RSACryptoServiceProvider)baseKey;
+            // Whichever provider holds the key, it is never passed on; SignMsg signs with the
+            // certificate.
+            AsymmetricAlgorithm baseKey = cert.GetRSAPrivateKey();
+            RSA key = (RSA)baseKey;
 
             X509CertificateParser parser = new X509CertificateParser();
             // Only the end certificate goes into the chain given to iTextSharp.
@@ -164,7 +166,7 @@ namespace PdfExporter80
             appearance.Render = PdfSignatureAppearance.SignatureRender.NameAndDescription; //need for auto sig validation for iTextSharp
 
             // extra code needed to display correct Name, Reason, and Location in Adobe
-            PdfSignature dic = new PdfSignature(PdfName.AdobePpkms, PdfName.AdbePkcs7Sha1);
+            PdfSignature dic = new PdfSignature(PdfName.AdobePpkms, PdfName.AdbePkcs7Detached);
             
             dic.Date = new PdfDate(appearance.SignDate);
             dic.Name = PdfPkcs7.GetSubjectFields(chain[0]).GetField("CN");
@@ -182,23 +184,20 @@ namespace PdfExporter80
             // the reserved /Contents.
             appearance.PreClose(exclIntervals);
 
-            // appearance.RangeStream contains the bytes over which we need to hash over
+            // appearance.RangeStream contains the bytes that the signature covers
 
-            // perform the signature: sign(sha1(appearance.RangeStream))
-            var hasher = new SHA1CryptoServiceProvider();
+            // perform the signature: a detached CMS signature over appearance.RangeStream, digested with SHA-256
+            var signedBytes = new MemoryStream();
             var stream = appearance.RangeStream;
             int storedBytes = 0;
             var bufferBytes = new byte[8192];
 
             while ((storedBytes = stream.Read(bufferBytes, 0, 8192)) > 0)
             {
-                // Hash the data in the buffer with no extra data after the buffer.
-                hasher.TransformBlock(bufferBytes, 0, storedBytes, bufferBytes, 0);
+                signedBytes.Write(bufferBytes, 0, storedBytes);
             }
-            // An empty final block completes the hash. Hash is only valid after this call.
-            hasher.TransformFinalBlock(bufferBytes, 0, 0);
 
-            byte[] encodedSig = SignMsg(hasher.Hash, cert, false);
+            byte[] encodedSig = SignMsg(signedBytes.ToArray(), cert, true);
 
             // create padded signature block of size estimatedSize
             var padded = new byte[estimatedSize];
@@ -217,11 +216,12 @@ namespace PdfExporter80
 
         private static byte[] SignMsg(byte[] msg, X509Certificate2 signerCert, bool detached)
         {
-            // The hash is the content, and it is not detached, so the CMS message carries the hash
-            // bytes.
+            // The signed bytes are the content; a detached CMS message carries only their SHA-256
+            // digest, not the bytes.
             ContentInfo contentInfo = new ContentInfo(msg);
             SignedCms signedCms = new SignedCms(contentInfo, detached);
             CmsSigner cmsSigner = new CmsSigner(signerCert);
+            cmsSigner.DigestAlgorithm = new Oid("2.16.840.1.101.3.4.2.1");
             cmsSigner.IncludeOption = X509IncludeOption.EndCertOnly;
             // Sign the CMS/PKCS #7 message.
             signedCms.ComputeSignature(cmsSigner, true);

@@ -79,7 +79,7 @@ namespace PdfExporter80
                     redaction.AdvanceCharPosition(text.Length + delims.Length);
                     textPosition = new TextPosition(rect, text, delims);
                 }
-                else if (redaction.CharPosition + text.Length - 1 <= redaction.CurrentRedaction.End)
+                else if (redaction.CharPosition >= redaction.CurrentRedaction.Start && redaction.CharPosition + text.Length - 1 <= redaction.CurrentRedaction.End)
                 {
                     // word and delimeters are completely redacted, skip it
                     redaction.AdvanceCharPosition(text.Length + delims.Length);
@@ -170,9 +170,9 @@ namespace PdfExporter80
         /// </summary>
         private void AdvanceRedactionIfBeyond(int charPosition)
         {
-            // A redaction is dropped once the position reaches its End. Several can be dropped at
-            // once when a long advance passes them all.
-            while (CurrentRedaction != null && CurrentRedaction.End <= charPosition)
+            // A redaction is dropped once the position passes its End, which is inclusive. Several
+            // can be dropped at once when a long advance passes them all.
+            while (CurrentRedaction != null && CurrentRedaction.End < charPosition)
                 m_redactions.RemoveAt(0);
         }
     }

@@ -36,7 +36,8 @@ namespace PdfExporter80.Tests
         [Fact]
         public void RedactionsAreAppliedOrIndicated()
         {
-            // "abc def ghijk ": the redactions cover characters 4 to 7 ("def ") and 9 to 10 ("hi").
+            // "abc def ghijk ": the redactions cover characters 4 to 7 ("def ") and 9 to 10 ("hi"),
+            // both ends included.
             ILFPage page = (ILFPage)((ILFDocumentPages)Document().Pages)[1];
             Assert.Equal("abc gjk ", string.Concat(new TextRedacter(page).GetPositions().Select(p => p.Text + p.Delimeters)));
 
@@ -82,7 +83,7 @@ namespace PdfExporter80.Tests
             Assert.Equal("[10, 10, 2, [2, 2]]", Text(dict.Get(PdfName.Border)));
             Assert.Equal("[1, 0, 0]", Text(dict.Get(PdfName.C)));
             LFRectangleAnnotation rect2 = (LFRectangleAnnotation)page.get_Annotation(Annotation_Type.Lf_Rectangle, 2);
-            Assert.Equal(new object[] { Line_Style.Line_Style_DashDot, Box_Style.Box_Rounded, 0x0000FFu, 0x0000FFu, (short)8 },
+            Assert.Equal(new object[] { Line_Style.Line_Style_DashDot, Box_Style.Box_Rounded, 0x0000FFu, 0x00FF00u, (short)8 },
                 new object[] { rect2.LineStyle, rect2.BoxStyle, rect2.LineColor, rect2.FillColor, rect2.Thickness });
             dict.Put(PdfName.Subtype, PdfName.Circle);
             new LfAnnotationPropertyMap(dict, rect2).PdfToLf(coords);
@@ -106,11 +107,20 @@ namespace PdfExporter80.Tests
             callout.Rectangle.Top = 100;
             callout.Rectangle.Right = 200;
             callout.Rectangle.Bottom = 200;
+            callout.LineColor = 0x0000FF;
+            callout.FillColor = 0x00FF00;
             dict = RoundTrip(callout, page, coords, PdfName.Freetext);
             Assert.Equal("[0, 216, 72, 144]", Text(dict.Get(new PdfName("CL"))));
             LFCalloutAnnotation callout2 = (LFCalloutAnnotation)page.get_Annotation(Annotation_Type.Lf_Callout, 2);
-            Assert.Equal(new object[] { Line_Style.Line_Style_Cloud, Line_Ending.Line_Ending_Arro_Closed, 100, 100 },
-                new object[] { callout2.LineStyle, callout2.FocusStyle, callout2.FocusPosition.x, callout2.FocusPosition.y });
+            Assert.Equal(new object[] { Line_Style.Line_Style_Cloud, Line_Ending.Line_Ending_Arro_Closed, 0, 0, 0x0000FFu, 0x00FF00u },
+                new object[] { callout2.LineStyle, callout2.FocusStyle, callout2.FocusPosition.x, callout2.FocusPosition.y, callout2.LineColor, callout2.FillColor });
+
+            // Ink from another program, with no Border entry, is solid.
+            dict = new PdfDictionary();
+            dict.Put(PdfName.Subtype, PdfName.Ink);
+            LFVectorAnnotation ink = (LFVectorAnnotation)page.AddAnnotation(Annotation_Type.Lf_Vector);
+            new LfAnnotationPropertyMap(dict, ink).PdfToLf(coords);
+            Assert.Equal(Line_Style.Line_Style_Solid, ink.LineStyle);
         }
 
         static string Text(PdfObject o)

@@ -1,14 +1,16 @@
 // A stand-in for the repository server's page processor (DocumentProcessor80). A renderer is not
 // rebuilt: the exporter gives the page image as it is stored, and keeps the format, redaction,
 // watermark and annotation settings without drawing them.
+using System.Collections.Generic;
 using System.IO;
+using System.Linq;
 using LFSO80Lib;
 
 namespace DocumentProcessor80
 {
     public class DocumentExporterClass
     {
-        private LFDocumentPages m_pages;
+        private readonly List<LFDocumentPages> m_pages = new List<LFDocumentPages>();
 
         public Document_Format Format { get; set; }
         public bool BlackoutRedactions { get; set; }
@@ -17,13 +19,13 @@ namespace DocumentProcessor80
 
         public void AddSourcePages(ILFDocumentPages pages)
         {
-            m_pages = (LFDocumentPages)pages;
+            m_pages.Add((LFDocumentPages)pages);
         }
 
-        /// <summary>The stored image bytes of the first page marked in the pages given.</summary>
+        /// <summary>The stored image bytes of the first page marked in the pages given so far.</summary>
         public object Export()
         {
-            return m_pages.Marked[0].ImageData;
+            return m_pages.SelectMany(p => p.Marked).First().ImageData;
         }
     }
 

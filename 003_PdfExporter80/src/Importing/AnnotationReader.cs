@@ -10,7 +10,7 @@ namespace PdfExporter80.Importing
 {
     class AnnotationReader
     {
-        private static bool debug = true;
+        private static bool debug = false;
 
         /// <summary>
         /// Turns each PDF annotation on the page into a repository annotation and converts its

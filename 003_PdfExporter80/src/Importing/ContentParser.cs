@@ -77,9 +77,8 @@ namespace PdfExporter80.Importing
             Dictionary<PdfName, iTextSharp.text.Rectangle> objsOfInterest = new Dictionary<PdfName, iTextSharp.text.Rectangle>();
             foreach (DrawnImage img in p.FindImages(contentstream))
             {
-                // Add throws on a duplicate name, so a page that draws the same XObject twice
-                // fails here.
-                objsOfInterest.Add(new PdfName(img.ImageName), new iTextSharp.text.Rectangle(img.Width, img.Height));
+                // A page that draws the same XObject twice keeps it once, with the last drawn size.
+                objsOfInterest[new PdfName(img.ImageName)] = new iTextSharp.text.Rectangle(img.Width, img.Height);
             }
 
 
@@ -175,7 +174,7 @@ namespace PdfExporter80.Importing
             Dictionary<PdfName, iTextSharp.text.Rectangle> objsOfInterest = new Dictionary<PdfName, iTextSharp.text.Rectangle>();
             foreach (DrawnImage img in p.FindImages(contentstream))
             {
-                objsOfInterest.Add(new PdfName(img.ImageName), new iTextSharp.text.Rectangle(img.Width, img.Height));
+                objsOfInterest[new PdfName(img.ImageName)] = new iTextSharp.text.Rectangle(img.Width, img.Height);
             }
 
 
@@ -310,9 +309,8 @@ namespace PdfExporter80.Importing
         {
             Dictionary<PdfName, LfPdfFont> fonts = new Dictionary<PdfName, LfPdfFont>();
 
-            // The resources must be a direct dictionary on the page; an indirect one fails this
-            // cast.
-            PdfDictionary resources = (PdfDictionary)kid.Get(PdfName.Resources);
+            // The resources may be a direct dictionary on the page or an indirect reference to one.
+            PdfDictionary resources = (PdfDictionary)PdfReader.GetPdfObject(kid.Get(PdfName.Resources));
             PdfDictionary fontDict = (PdfDictionary)PdfReader.GetPdfObject(resources.Get(PdfName.Font));
             if (fontDict != null)
             {

@@ -88,9 +88,9 @@ namespace PdfExporter80.Util
 
             //WRITE THE BITMAP HEADER
             bw.Write((byte)0x42); bw.Write((byte)0x4d); //magic marker "BM"
-            // The file-size field counts only the 14-byte file header plus the pixels, not the
-            // info header or palette.
-            bw.Write(m_pixelData.Length + 14); //length of (pixular data + header)
+            // The file-size field counts the headers, the palette and the pixel rows, each padded
+            // to a multiple of 4 bytes.
+            bw.Write(54 + (m_bpp == 1 ? 8 : 0) + m_height * ((m_width * m_bpp + 31) / 32 * 4)); //length of (pixular data + header)
             bw.Write((Int16)0);
             bw.Write((Int16)0);
             // 54 = 14-byte file header + 40-byte info header. Bitonal images add an 8-byte,
@@ -123,14 +123,14 @@ namespace PdfExporter80.Util
                 // Palette entry 0 is white and entry 1 is black, so set bits draw black.
                 bw.Write(0x00000000);
 
-                // Rows are copied with no padding to 4 bytes, so this matches the BMP format only
-                // when bytesPerScanline is a multiple of 4.
+                // Each row is padded with zeros to a multiple of 4 bytes, as the BMP format requires.
                 int bytesPerScanline = (m_width + 7) / 8;
                 // BMP stores the bottom row first, so rows are written from last to first.
                 for (int h = m_height - 1; h >= 0; h--) //assuming memoryimage is in proper order
                 {
                     int page_y = h * bytesPerScanline;
                     bw.Write(m_pixelData, page_y, bytesPerScanline);
+                    bw.Write(new byte[(4 - bytesPerScanline % 4) % 4]);
                 }
             }
             else //24-bit
@@ -147,6 +147,7 @@ namespace PdfExporter80.Util
                         bw.Write(m_pixelData[3 * page_y + 1]); //G
                         bw.Write(m_pixelData[3 * page_y + 0]); //R
                     }
+                    bw.Write(new byte[(4 - m_width * 3 % 4) % 4]);
                 }
             }
         }

@@ -285,8 +285,7 @@ namespace PdfExporter80.Util
 			{
 				//既定を指定、Borderプロパティから線種を指定できれば指定
 				LFSO80Lib.Line_Style lineStyle = LFSO80Lib.Line_Style.Line_Style_Solid;
-				// This assumes Border exists. A dictionary with neither BE nor Border reaches the
-				// Count check below with a null array.
+				// A dictionary with neither BE nor Border keeps the Solid default.
 				PdfArray borderArray = (PdfArray)m_annotDict.Get(PdfName.Border);
 				PdfDictionary beDict = (PdfDictionary)m_annotDict.Get(new PdfName("BE"));
 				if (beDict != null)
@@ -301,7 +300,7 @@ namespace PdfExporter80.Util
 						lineStyle = LFSO80Lib.Line_Style.Line_Style_Cloud;
 					}
 				}
-				else if (borderArray.ArrayList.Count <= 3)
+				else if (borderArray == null || borderArray.ArrayList.Count <= 3)
 				{
 					lineStyle = LFSO80Lib.Line_Style.Line_Style_Solid;
 				}
@@ -344,11 +343,11 @@ namespace PdfExporter80.Util
 			}
 
 			/******** 線幅 ********/
-			if ((lfAnnotType & (MyType.TEXTBOX | MyType.LINE | MyType.RECTANGLE | MyType.POLYGON | MyType.CALLOUT | MyType.FREEHAND)) != 0)
+			if ((lfAnnotType & (MyType.TEXTBOX | MyType.LINE | MyType.RECTANGLE | MyType.POLYGON | MyType.CALLOUT | MyType.FREEHAND)) != 0 && m_annotDict.Get(PdfName.Border) != null)
 			{
 				PdfArray borderArray = (PdfArray)m_annotDict.Get(PdfName.Border);
 				// This reverses the width scaling and truncates to a whole number. A width of 2.1,
-				// for example, becomes 8.
+				// for example, becomes 8. Without a Border the thickness is left as it is.
 				int thickness = (int)(((PdfNumber)borderArray.ArrayList[2]).FloatValue / ThicknessConversion);
 				m_wrapper.Thickness = (Int16)thickness;
 			}
@@ -356,11 +355,18 @@ namespace PdfExporter80.Util
 			/******** 色 ********/
 			if (lfAnnotType == MyType.RECTANGLE || lfAnnotType == MyType.TEXTBOX || lfAnnotType == MyType.CALLOUT)
 			{
-				// Only C is read here, so line and fill end up with the same colour even though
-				// LfToPdf wrote a separate IC.
+				// As LfToPdf writes them: a rectangle's line colour is C and its fill IC; a text box's
+				// or callout's fill is C and its line colour the rg operands of DA. Without IC or DA
+				// both colours come from C.
 				uint color = FloatToColor((PdfArray)m_annotDict.Get(PdfName.C));
 				m_wrapper.LineColor = color;
 				m_wrapper.FillColor = color;
+				if (lfAnnotType == MyType.RECTANGLE && m_annotDict.Get(new PdfName("IC")) != null)
+					m_wrapper.FillColor = FloatToColor((PdfArray)m_annotDict.Get(new PdfName("IC")));
+				string[] da = lfAnnotType == MyType.RECTANGLE || m_annotDict.Get(PdfName.Da) == null ? new string[0] : m_annotDict.Get(PdfName.Da).ToString().Split(' ');
+				int rg = Array.IndexOf(da, "rg");
+				if (rg >= 3)
+					m_wrapper.LineColor = FloatToColor(new PdfArray(Array.ConvertAll(new[] { da[rg - 3], da[rg - 2], da[rg - 1] }, v => float.Parse(v, System.Globalization.CultureInfo.InvariantCulture))));
 			}
 
 			/******** 文字列 ********/
@@ -421,14 +427,13 @@ namespace PdfExporter80.Util
 			if (lfAnnotType == MyType.CALLOUT)
 			{
 				PdfArray calloutArray = (PdfArray) m_annotDict.Get(new PdfName("CL"));
-				// CL entries 2 and 3 hold the box-side connection point, not the focus point
-				// written at entries 0 and 1. That connection point is what gets written into
-				// FocusPosition.
+				// CL entries 0 and 1 hold the focus point; entries 2 and 3 hold the box-side
+				// connection point, which follows from the box and is not read back.
 				if (calloutArray != null && calloutArray.ArrayList.Count > 3)
 				{
 					coords.TransformFromPdf(m_wrapper.FocusPosition,
-						((PdfNumber)(calloutArray.ArrayList[2])).FloatValue,
-						((PdfNumber)(calloutArray.ArrayList[3])).FloatValue);
+						((PdfNumber)(calloutArray.ArrayList[0])).FloatValue,
+						((PdfNumber)(calloutArray.ArrayList[1])).FloatValue);
 				}
 			}
 

@@ -12,7 +12,7 @@ namespace PdfExporter80.Util
 		{
 			foreach(Char c in s)
 			{
-				if( IsBetween(c, '\u0600', '\u06FF') || IsBetween(c, '\u0750', '\u077F') || IsBetween(c, '\uFB60', '\uFDFF') ||
+				if( IsBetween(c, '\u0600', '\u06FF') || IsBetween(c, '\u0750', '\u077F') || IsBetween(c, '\uFB50', '\uFDFF') ||
 				    IsBetween(c, '\uFE70', '\uFEFC') || IsBetween(c, '\u0590', '\u05FF') || IsBetween(c, '\uFB1D', '\uFB4F') )
 				{
 					return true;

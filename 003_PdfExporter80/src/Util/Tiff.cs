@@ -71,12 +71,12 @@ namespace PdfExporter80.Util
 			// The header is 8 bytes, the IFD 2 + 10 * 12 + 4 = 126, and the two rationals 16, plus
 			// 2 bytes of padding, giving 152.
 			tiff.Write((int)152);
-			// tag: rowsperstrip -> cols
+			// tag: rowsperstrip -> rows
 			tiff.Write((short)TAG_ROWSPERSTRIP);
 			tiff.Write((short)TYPE_LONG);
 			tiff.Write((int)1);
-			// This entry stores cols, not rows.
-			tiff.Write((int)cols);
+			// The whole image is one strip.
+			tiff.Write((int)rows);
 			// tag: bytecounts -> data.length
 			tiff.Write((short)TAG_STRIPBYTECOUNTS);
 			tiff.Write((short)TYPE_LONG);
