@@ -181,6 +181,7 @@ Partial Friend Class ResponseObnevioSearch : Implements Response
       If nRowStart > m_nRowsTotal Then
         m_bNoMoreRows = True
         m_nRowsReturned = 0
+        m_dTimeElapsed = (Microsoft.VisualBasic.Timer - m_dTimeElapsed + 86400) Mod 86400
         Return
       Else
         If (nRowStart + (m_nPageSize - 1)) >= m_nRowsTotal Then
@@ -194,7 +195,8 @@ Partial Friend Class ResponseObnevioSearch : Implements Response
       ' m_sRows is indexed (column, row).
       lfsr.GetRowData(nRowStart, m_nRowsReturned, Nothing, m_sRows)
       ProcessRequestHyperlinks(m_sColumns.GetUpperBound(0), 2, cxn)
-      m_dTimeElapsed = Microsoft.VisualBasic.Timer - m_dTimeElapsed
+      ' Timer restarts at midnight, so a search that runs past it adds the day's 86400 seconds.
+      m_dTimeElapsed = (Microsoft.VisualBasic.Timer - m_dTimeElapsed + 86400) Mod 86400
     Catch ex As Exception
       ' Reset clears every field; the request's Guid is copied again so that Responses can key the
       ' error response by it.

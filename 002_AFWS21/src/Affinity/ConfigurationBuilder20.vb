@@ -91,22 +91,24 @@ Namespace Affinity
       End If
 
       ' The whole file is read in one call. CInt throws OverflowException for lengths above
-      ' Integer.MaxValue.
-      Dim barray() As Byte = CType(at.ReadData(CInt(at.DataLength)), Byte())
+      ' Integer.MaxValue. The stream is closed whether reading and decoding succeed or throw.
+      Try
+        Dim barray() As Byte = CType(at.ReadData(CInt(at.DataLength)), Byte())
 
-      ' Bytes FF FE mark UTF-16 little-endian. Those two bytes are skipped, so a 10-byte file
-      ' decodes 8 bytes.
-      If (barray(0) = &HFF And barray(1) = &HFE) Then
+        ' Bytes FF FE mark UTF-16 little-endian. Those two bytes are skipped, so a 10-byte file
+        ' decodes 8 bytes; a one-byte file is UTF-8.
+        If (barray.Length > 1 AndAlso barray(0) = &HFF AndAlso barray(1) = &HFE) Then
 
-        ' Unicode
-        res = System.Text.Encoding.Unicode.GetString(barray, 2, CInt(at.DataLength - 2))
-      Else
+          ' Unicode
+          res = System.Text.Encoding.Unicode.GetString(barray, 2, CInt(at.DataLength - 2))
+        Else
 
-        ' UTF-8
-        res = System.Text.Encoding.UTF8.GetString(barray, 0, CInt(at.DataLength))
-      End If
-
-      at.Close()
+          ' UTF-8
+          res = System.Text.Encoding.UTF8.GetString(barray, 0, CInt(at.DataLength))
+        End If
+      Finally
+        at.Close()
+      End Try
       Return res
 
     End Function
@@ -693,12 +695,13 @@ Namespace Affinity
           End If
 
 
-          doc.Dispose()
-
-
         End If
 
+        ' Every hit's document is released, with or without a file.
+        doc.Dispose()
+
       Next
+      colHits.Dispose()
       Return xedc
     End Function
 
@@ -864,7 +867,8 @@ Namespace Affinity
         srch = FindScreenConfigurations(docGc)
         Build = CreateXmlDocument(cxn, docGc, srch)
         ' Reached only when every step above succeeded.
-        m_dTimer = Timer - dTime ' only successful if no exception.
+        ' Timer restarts at midnight, so a build that runs past it adds the day's 86400 seconds.
+        m_dTimer = (Timer - dTime + 86400) Mod 86400 ' only successful if no exception.
 
       Catch ex As Exception
         Throw
