@@ -2,6 +2,7 @@ using System;
 using System.Diagnostics;
 using System.IO;
 using System.Linq;
+using System.Security.Cryptography.X509Certificates;
 using System.Text;
 using iTextSharp.text.pdf;
 using LFSO80Lib;
@@ -55,17 +56,34 @@ namespace PdfExporter80.Tests
         public void CurrentUserCertificateSignerSignsTheWholeFile()
         {
             // Mono's current user store "MY", in a configuration folder of the test's own: certmgr
-            // imports the certificate with its key into "My".
+            // imports the certificate with its key into "My". Mono lists "MY" in the folder's order,
+            // so a certificate without a key is given a file name that comes first; it is passed over.
             Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", Path.Combine(Path.GetTempPath(), Path.GetRandomFileName()));
             string certs = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), ".mono", "certs");
             Process.Start(new ProcessStartInfo("certmgr", "-add -c -p secret My \"" + Path.Combine(Folder, "signer.p12") + "\"") { UseShellExecute = false, RedirectStandardOutput = true }).WaitForExit();
             Directory.CreateDirectory(Path.Combine(certs, "MY"));
             foreach (string cer in Directory.GetFiles(Path.Combine(certs, "My")))
                 File.Copy(cer, Path.Combine(certs, "MY", Path.GetFileName(cer)));
-            AssertSigned(PdfSigner.GetWinCertSigner());
+            string noKey = null;
+            for (int i = 0; noKey == null || FirstCertificateHasKey(); i++)
+            {
+                if (noKey != null)
+                    File.Delete(noKey);
+                noKey = Path.Combine(certs, "MY", i + ".cer");
+                File.Copy(Path.Combine(Folder, "nokey.cer"), noKey);
+            }
+            PdfPkcs7 pkcs7 = AssertSigned(PdfSigner.GetWinCertSigner());
+            Assert.Equal("SHA256", pkcs7.GetHashAlgorithm());
         }
 
-        static void AssertSigned(PdfSigner signer)
+        static bool FirstCertificateHasKey()
+        {
+            X509Store store = new X509Store();
+            store.Open(OpenFlags.ReadOnly);
+            return store.Certificates[0].HasPrivateKey;
+        }
+
+        static PdfPkcs7 AssertSigned(PdfSigner signer)
         {
             signer.SignatureReason = "Approved";
             ExportOptions options = new ExportOptions();
@@ -77,12 +95,17 @@ namespace PdfExporter80.Tests
             Assert.True(pkcs7.Verify());
             Assert.Equal("PdfExporter80 Test", PdfPkcs7.GetSubjectFields(pkcs7.SigningCertificate).GetField("CN"));
             Assert.Equal("Approved", pkcs7.Reason);
+            return pkcs7;
         }
 
         [Fact]
         public void ImportOfAnExportMakesTheDocumentAgain()
         {
             byte[] pdf = Export(new ExportOptions(null, RedactionOptions.Indicate, AnnotationOptions.RenderAnnotation));
+            // The stamp's 16 x 8 image, a quarter turned, fills an 8 x 16 appearance.
+            PdfDictionary stampAnnot = new PdfReader(pdf).GetPageN(1).GetAsArray(PdfName.Annots).ArrayList.Select(a => (PdfDictionary)PdfReader.GetPdfObject(a)).Single(a => PdfName.Stamp.Equals(a.Get(PdfName.Subtype)));
+            PdfDictionary appearance = (PdfDictionary)PdfReader.GetPdfObject(((PdfDictionary)PdfReader.GetPdfObject(stampAnnot.Get(PdfName.Ap))).Get(PdfName.N));
+            Assert.Equal(new[] { 0f, 0f, 8f, 16f }, appearance.GetAsArray(PdfName.Bbox).ArrayList.Select(n => ((PdfNumber)n).FloatValue));
             LFDatabase db = Open();
             new PdfImporter((ILFFolder)db.GetEntryByPath(@"\In"), db.GetVolumeByName("V")).ImportToLf(new MemoryStream(pdf));
             ILFDocument doc = (ILFDocument)db.GetEntryByPath(@"\In\Doc");
@@ -95,7 +118,7 @@ namespace PdfExporter80.Tests
             // The two indicated redactions come back as burst markers.
             foreach (var expected in new[] { (Annotation_Type.Lf_Burst_Marker, 2), (Annotation_Type.Lf_Rectangle, 1), (Annotation_Type.Lf_Line, 1),
                 (Annotation_Type.Lf_Sticky_Note, 1), (Annotation_Type.Lf_Vector, 1), (Annotation_Type.Lf_Attachment, 1),
-                (Annotation_Type.Lf_StrikeThrough, 1), (Annotation_Type.Lf_Underline, 1) })
+                (Annotation_Type.Lf_StrikeThrough, 1), (Annotation_Type.Lf_Underline, 1), (Annotation_Type.Lf_Stamp, 1) })
                 Assert.Equal(expected.Item2, page.get_AnnotationCount(expected.Item1));
             LFRectangleAnnotation rect = (LFRectangleAnnotation)page.get_Annotation(Annotation_Type.Lf_Rectangle, 1);
             Assert.Equal(new object[] { Line_Style.Line_Style_Dot, (short)8, 10, 160 }, new object[] { rect.LineStyle, rect.Thickness, rect.Rectangle.Left, rect.Rectangle.Bottom });
@@ -103,6 +126,7 @@ namespace PdfExporter80.Tests
             Assert.Equal(new object[] { Line_Ending.Line_Ending_Diamond, Line_Ending.Line_Ending_Arro_Open, 300, 250 }, new object[] { line.BeginStyle, line.EndStyle, line.EndPosition.x, line.EndPosition.y });
             Assert.Equal("note", ((LFStickyNote)page.get_Annotation(Annotation_Type.Lf_Sticky_Note, 1)).Text);
             Assert.Equal("a.png", ((ILFAttachmentAnnotation)page.get_Annotation(Annotation_Type.Lf_Attachment, 1)).Filename);
+            Assert.Equal(255u, ((LFStampAnnotation)page.get_Annotation(Annotation_Type.Lf_Stamp, 1)).Color & 0xFFFFFF);
         }
 
         [Fact]

@@ -31,6 +31,9 @@ namespace PdfExporter80.Tests
             options.SetPagesToExport(new[] { 2, 1, 2 });
             PdfReader reader = new PdfReader(Export(options));
             Assert.Equal(new[] { 144f, 288f, 144f }, Enumerable.Range(1, reader.NumberOfPages).Select(p => reader.GetPageSize(p).Width));
+            // One exporter object gives each page asked for in turn.
+            COMDocExp exp = new COMDocExp();
+            Assert.Equal(new[] { 400, 200 }, new[] { 1, 2 }.Select(p => System.Drawing.Image.FromStream(new MemoryStream(exp.GetImageData(Document(), p, false, false))).Width));
         }
 
         [Fact]
@@ -144,6 +147,71 @@ namespace PdfExporter80.Tests
             CMap map = new CMap(Encoding.ASCII.GetBytes("1 beginbfrange\n<0001> <0003> <0041>\n<0010> <0010> <0061>\nendbfrange"));
             // Codes in no range stay as they are.
             Assert.Equal("ABCa\u0020", map.ToUnicode("\0\u0001\0\u0002\0\u0003\0\u0010\0\u0020"));
+        }
+
+        [Fact]
+        public void PageImagesComeBackPixelForPixel()
+        {
+            // 10 x 6 pixels: RGB rows of 30 bytes and one-bit gray rows of 2 bytes, each padded to
+            // a multiple of 4 in the bitmap.
+            PdfReader reader = new PdfReader(new PdfExporter(new ExportOptions()).ExportPages(Document(@"\Docs\Odd")));
+            foreach (var page in new[] { (1, "rgb.png"), (2, "bitonal.png") })
+            {
+                System.Drawing.Bitmap original = new System.Drawing.Bitmap(Path.Combine(Folder, page.Item2));
+                System.Drawing.Bitmap imported = new System.Drawing.Bitmap(ContentParser.ExtractBitmapStreams(reader.GetPageN(page.Item1)).Single());
+                Assert.Equal(Pixels(original), Pixels(imported));
+            }
+        }
+
+        static IEnumerable<int> Pixels(System.Drawing.Bitmap bitmap)
+        {
+            return Enumerable.Range(0, bitmap.Width * bitmap.Height).Select(i => bitmap.GetPixel(i % bitmap.Width, i / bitmap.Width).ToArgb());
+        }
+
+        [Fact]
+        public void JpegPageImageIsWrappedAsOneStripTiff()
+        {
+            MemoryStream pdf = new MemoryStream();
+            iTextSharp.text.Document document = new iTextSharp.text.Document();
+            PdfWriter.GetInstance(document, pdf);
+            document.Open();
+            document.Add(Image("page.jpg"));
+            document.Close();
+            PdfReader reader = new PdfReader(pdf.ToArray());
+            byte[] tiff = ContentParser.ExtractBitmapStreams(reader.GetPageN(1)).Single().ToArray();
+            // Entries 1, 2 and 6 of the directory at offset 8: width 10, height 6, 6 rows per strip.
+            Assert.Equal(new[] { 10, 6, 6 }, new[] { 10, 22, 70 }.Select(entry => BitConverter.ToInt32(tiff, entry + 8)));
+        }
+
+        [Fact]
+        public void PageThatDrawsItsImageTwiceFromIndirectResourcesIsRead()
+        {
+            PdfReader reader = new PdfReader(Export(new ExportOptions(null, RedactionOptions.Omit)));
+            PdfDictionary page = reader.GetPageN(1);
+            page.Put(PdfName.Resources, reader.AddPdfObject(page.Get(PdfName.Resources)));
+            PrStream content = (PrStream)PdfReader.GetPdfObject(page.Get(PdfName.Contents));
+            byte[] drawing = PdfReader.GetStreamBytes(content);
+            drawing = drawing.Concat(drawing).ToArray();
+            content.SetData(drawing);
+            Assert.Equal(new[] { "abc", "def", "ghijk", "abc", "def", "ghijk" }, Words(reader, 1));
+            Assert.Single(ContentParser.ExtractBitmapStreams(page));
+            PdfDictionary xobj = (PdfDictionary)PdfReader.GetPdfObject(((PdfDictionary)PdfReader.GetPdfObject(page.Get(PdfName.Resources))).Get(PdfName.Xobject));
+            Assert.Single(ContentParser.ExtractBitmaps(xobj, drawing));
+        }
+
+        [Fact]
+        public void XmpTitleWithoutItemGivesNoName()
+        {
+            MemoryStream pdf = new MemoryStream();
+            iTextSharp.text.Document document = new iTextSharp.text.Document();
+            PdfWriter.GetInstance(document, pdf).XmpMetadata = Encoding.UTF8.GetBytes("<rdf:RDF xmlns:rdf='http://www.w3.org/1999/02/22-rdf-syntax-ns#' xmlns:dc='http://purl.org/dc/elements/1.1/' xmlns:lf='urn:lf'>"
+                + "<rdf:Description><dc:title><rdf:Alt/></dc:title><lf:FieldValue lf:FieldName='F1'>one</lf:FieldValue></rdf:Description></rdf:RDF>");
+            document.Open();
+            document.Add(new iTextSharp.text.Paragraph("x"));
+            document.Close();
+            string title;
+            Assert.Equal(new[] { "F1=one" }, PdfXmpReader.ReadLfXmp(new PdfReader(pdf.ToArray()), out title).Select(f => f.FieldName + "=" + f.FieldValue));
+            Assert.Null(title);
         }
 
         [Fact]

@@ -145,9 +145,9 @@ namespace PdfExporter80.Importing
                                 // reach the bitmap.
                                 byte[] imgdata = PdfReader.GetStreamBytes((PrStream)objDict);
                                 int bitsPerComponent = int.Parse(objDict.Get(PdfName.Bitspercomponent).ToString());
-                                // Treats the image as three colour channels, e.g. 8 bits per
-                                // component gives 24.
-                                int components = bitsPerComponent * 3;
+                                // Bits per pixel for the image's colour channels, e.g. 8 bits per
+                                // component gives 24 for RGB and 8 for gray.
+                                int components = GetBitsPerPixel(objDict, bitsPerComponent, imgdata);
                                 new Bitmap(width, height, components, imgdata).WriteBitmap(sizeAndPosition, tiff);
                             }
 
@@ -214,7 +214,7 @@ namespace PdfExporter80.Importing
 
                                 byte[] imgdata = PdfReader.GetStreamBytes((PrStream)objDict);
                                 int bitsPerComponent = int.Parse(objDict.Get(PdfName.Bitspercomponent).ToString());
-                                int components = bitsPerComponent * 3;
+                                int components = GetBitsPerPixel(objDict, bitsPerComponent, imgdata);
                                 results.Add(new Bitmap(width, height, components, imgdata));
                             }
                         }
@@ -234,6 +234,26 @@ namespace PdfExporter80.Importing
                 throw new ArgumentException("Invalid image dimension: " + value);
             }
             return value;
+        }
+
+        /// <summary>
+        /// Gray colour spaces have one channel, ICC-based ones N, the others are read as RGB. One-bit
+        /// gray samples are 0 for black, so they are inverted to the bitonal bitmap's 1 for black.
+        /// </summary>
+        private static int GetBitsPerPixel(PdfDictionary objDict, int bitsPerComponent, byte[] imgdata)
+        {
+            PdfObject colorSpace = PdfReader.GetPdfObject(objDict.Get(PdfName.Colorspace));
+            PdfArray array = colorSpace as PdfArray;
+            PdfObject family = array == null ? colorSpace : array.ArrayList[0];
+            int channels = 3;
+            if (PdfName.Iccbased.Equals(family))
+                channels = ((PdfNumber)((PdfDictionary)PdfReader.GetPdfObject(array.ArrayList[1])).Get(PdfName.N)).IntValue;
+            else if (PdfName.Devicegray.Equals(family) || PdfName.Calgray.Equals(family))
+                channels = 1;
+            if (bitsPerComponent * channels == 1)
+                for (int i = 0; i < imgdata.Length; i++)
+                    imgdata[i] = (byte)~imgdata[i];
+            return bitsPerComponent * channels;
         }
 
         private static byte[] AllocateBitonalBuffer(int width, int height)

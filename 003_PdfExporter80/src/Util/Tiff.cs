@@ -29,9 +29,9 @@ namespace PdfExporter80.Util
 
         public static void MakeTiffJpeg(PdfDictionary decodeParams, byte[] jpegdata, Stream outStream)
         {
-            // Rows and Columns are read from the image dictionary passed in.
-            int rows = int.Parse(decodeParams.Get(PdfName.Rows).ToString());
-            int cols = int.Parse(decodeParams.Get(PdfName.Columns).ToString());
+            // Rows and columns are the Height and Width of the image dictionary passed in.
+            int rows = int.Parse(decodeParams.Get(PdfName.Height).ToString());
+            int cols = int.Parse(decodeParams.Get(PdfName.Width).ToString());
 
 			/*
 			 * The file is written in little endian ("II") byte order.
