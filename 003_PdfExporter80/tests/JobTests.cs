@@ -118,13 +118,15 @@ namespace PdfExporter80.Tests
             // The two indicated redactions come back as burst markers.
             foreach (var expected in new[] { (Annotation_Type.Lf_Burst_Marker, 2), (Annotation_Type.Lf_Rectangle, 1), (Annotation_Type.Lf_Line, 1),
                 (Annotation_Type.Lf_Sticky_Note, 1), (Annotation_Type.Lf_Vector, 1), (Annotation_Type.Lf_Attachment, 1),
-                (Annotation_Type.Lf_StrikeThrough, 1), (Annotation_Type.Lf_Underline, 1), (Annotation_Type.Lf_Stamp, 1) })
+                (Annotation_Type.Lf_StrikeThrough, 1), (Annotation_Type.Lf_Underline, 1), (Annotation_Type.Lf_Stamp, 1),
+                (Annotation_Type.Lf_Textbox, 1), (Annotation_Type.Lf_Callout, 1) })
                 Assert.Equal(expected.Item2, page.get_AnnotationCount(expected.Item1));
             LFRectangleAnnotation rect = (LFRectangleAnnotation)page.get_Annotation(Annotation_Type.Lf_Rectangle, 1);
             Assert.Equal(new object[] { Line_Style.Line_Style_Dot, (short)8, 10, 160 }, new object[] { rect.LineStyle, rect.Thickness, rect.Rectangle.Left, rect.Rectangle.Bottom });
             LFLineAnnotation line = (LFLineAnnotation)page.get_Annotation(Annotation_Type.Lf_Line, 1);
             Assert.Equal(new object[] { Line_Ending.Line_Ending_Diamond, Line_Ending.Line_Ending_Arro_Open, 300, 250 }, new object[] { line.BeginStyle, line.EndStyle, line.EndPosition.x, line.EndPosition.y });
             Assert.Equal("note", ((LFStickyNote)page.get_Annotation(Annotation_Type.Lf_Sticky_Note, 1)).Text);
+            Assert.Equal("look", ((LFCalloutAnnotation)page.get_Annotation(Annotation_Type.Lf_Callout, 1)).Text);
             Assert.Equal("a.png", ((ILFAttachmentAnnotation)page.get_Annotation(Annotation_Type.Lf_Attachment, 1)).Filename);
             Assert.Equal(255u, ((LFStampAnnotation)page.get_Annotation(Annotation_Type.Lf_Stamp, 1)).Color & 0xFFFFFF);
         }

@@ -35,9 +35,10 @@ namespace PdfExporter80.Importing
                 byte[] attachmentAnnotationStream = null;
                 LfAnnotationWrapper lfAnnotation = null;
 
-                // A text annotation with no CA entry becomes a sticky note. With a CA entry it
-                // becomes a textbox when there is no AP entry and a callout when there is one.
-                if (subtype.Equals(PdfName.Text))
+                // A text or free text annotation with no CA entry becomes a sticky note. With a CA
+                // entry it becomes a textbox when there is no AP or CL entry and a callout when there
+                // is one; LfToPdf writes text boxes and callouts as free text.
+                if (subtype.Equals(PdfName.Text) || subtype.Equals(PdfName.Freetext))
                 {
                     // sticky note
                     if(annot.Get(PdfName.CA) == null)
@@ -46,7 +47,7 @@ namespace PdfExporter80.Importing
                         lfAnnotation = new LfAnnotationWrapper(note);
 
                     }
-                    else if(annot.Get(PdfName.Ap) == null)
+                    else if(annot.Get(PdfName.Ap) == null && annot.Get(new PdfName("CL")) == null)
                     {
                         ILFTextboxAnnotation textbox = (ILFTextboxAnnotation)page.AddAnnotation(Annotation_Type.Lf_Textbox);
                         lfAnnotation = new LfAnnotationWrapper(textbox);
