@@ -171,13 +171,7 @@ namespace PdfExporter80.Tests
         [Fact]
         public void JpegPageImageIsWrappedAsOneStripTiff()
         {
-            MemoryStream pdf = new MemoryStream();
-            iTextSharp.text.Document document = new iTextSharp.text.Document();
-            PdfWriter.GetInstance(document, pdf);
-            document.Open();
-            document.Add(Image("page.jpg"));
-            document.Close();
-            PdfReader reader = new PdfReader(pdf.ToArray());
+            PdfReader reader = new PdfReader(Pdf(Image("page.jpg")));
             byte[] tiff = ContentParser.ExtractBitmapStreams(reader.GetPageN(1)).Single().ToArray();
             // Entries 1, 2 and 6 of the directory at offset 8: width 10, height 6, 6 rows per strip.
             Assert.Equal(new[] { 10, 6, 6 }, new[] { 10, 22, 70 }.Select(entry => BitConverter.ToInt32(tiff, entry + 8)));
@@ -217,16 +211,22 @@ namespace PdfExporter80.Tests
         [Fact]
         public void PageWithTwoImagesIsNotImported()
         {
+            byte[] pdf = Pdf(Image("wide.png"), Image("tall.png"));
+            LFDatabase db = Open();
+            Exception e = Assert.Throws<Exception>(() => new PdfImporter((ILFFolder)db.GetEntryByPath(@"\In"), db.GetVolumeByName("V")).ImportToLf(new MemoryStream(pdf)));
+            Assert.Equal("2 images on the page", e.Message);
+        }
+
+        static byte[] Pdf(params iTextSharp.text.IElement[] elements)
+        {
             MemoryStream pdf = new MemoryStream();
             iTextSharp.text.Document document = new iTextSharp.text.Document();
             PdfWriter.GetInstance(document, pdf);
             document.Open();
-            document.Add(Image("wide.png"));
-            document.Add(Image("tall.png"));
+            foreach (iTextSharp.text.IElement element in elements)
+                document.Add(element);
             document.Close();
-            LFDatabase db = Open();
-            Exception e = Assert.Throws<Exception>(() => new PdfImporter((ILFFolder)db.GetEntryByPath(@"\In"), db.GetVolumeByName("V")).ImportToLf(new MemoryStream(pdf.ToArray())));
-            Assert.Equal("2 images on the page", e.Message);
+            return pdf.ToArray();
         }
     }
 }

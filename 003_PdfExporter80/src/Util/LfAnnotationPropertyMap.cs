@@ -362,11 +362,17 @@ namespace PdfExporter80.Util
 				m_wrapper.LineColor = color;
 				m_wrapper.FillColor = color;
 				if (lfAnnotType == MyType.RECTANGLE && m_annotDict.Get(new PdfName("IC")) != null)
+				{
 					m_wrapper.FillColor = FloatToColor((PdfArray)m_annotDict.Get(new PdfName("IC")));
-				string[] da = lfAnnotType == MyType.RECTANGLE || m_annotDict.Get(PdfName.Da) == null ? new string[0] : m_annotDict.Get(PdfName.Da).ToString().Split(' ');
-				int rg = Array.IndexOf(da, "rg");
-				if (rg >= 3)
-					m_wrapper.LineColor = FloatToColor(new PdfArray(Array.ConvertAll(new[] { da[rg - 3], da[rg - 2], da[rg - 1] }, v => float.Parse(v, System.Globalization.CultureInfo.InvariantCulture))));
+				}
+				else if (lfAnnotType != MyType.RECTANGLE && m_annotDict.Get(PdfName.Da) != null)
+				{
+					string[] da = m_annotDict.Get(PdfName.Da).ToString().Split(' ');
+					int rg = Array.IndexOf(da, "rg");
+					if (rg >= 3)
+						m_wrapper.LineColor = FloatToColor(new PdfArray(Array.ConvertAll(new[] { da[rg - 3], da[rg - 2], da[rg - 1] },
+							v => float.Parse(v, System.Globalization.CultureInfo.InvariantCulture))));
+				}
 			}
 
 			/******** 文字列 ********/
