@@ -12,11 +12,6 @@ namespace PdfExporter80
         private DocumentExporterClass m_docExp;
         private string m_watermarkText;
 
-        public COMDocExp()
-        {
-            m_docExp = new DocumentExporterClass();
-        }
-
         public string WatermarkText
         {
             get
