@@ -14,7 +14,7 @@ Public Class Service
     ''' </summary>
     <WebMethod()>
     Public Function ProcessCorrespondence(ByVal sXml As String) As String
-        If g_ Is Nothing Then g_ = New MyGlobals()
+        If g_Settings Is Nothing Then g_Settings = New MyGlobals()
         Dim xdc As New XmlDocument()
         xdc.LoadXml(sXml)
         Dim cor As New AfW21.Correspondence()
@@ -22,17 +22,17 @@ Public Class Service
         For Each rq As AfW21.Request In cor.Requests.Values
             Dim rqs As AfW21.RequestObnevioSearch = TryCast(rq, AfW21.RequestObnevioSearch)
             If rqs IsNot Nothing Then
-                rqs.TargetClientAsString = g_.TargetClient
-                rqs.WebClientUrl = g_.WebClientUrl
-                rqs.WebClientProfile = g_.WebClientProfile
-                rqs.WebLinkDatabaseId = g_.WebLinkDatabaseId
+                rqs.TargetClientAsString = g_Settings.TargetClient
+                rqs.WebClientUrl = g_Settings.WebClientUrl
+                rqs.WebClientProfile = g_Settings.WebClientProfile
+                rqs.WebLinkDatabaseId = g_Settings.WebLinkDatabaseId
             End If
         Next
         Using cxn As New Lfi.Connection()
-            cxn.Server = g_.Server
-            cxn.Port = g_.Port
-            cxn.Repository = g_.Repository
-            cxn.Credentials = g_.Credentials
+            cxn.Server = g_Settings.Server
+            cxn.Port = g_Settings.Port
+            cxn.Repository = g_Settings.Repository
+            cxn.Credentials = g_Settings.Credentials
             cxn.Open()
             cor.Responses.ProcessRequests(cor.Requests, cxn)
         End Using

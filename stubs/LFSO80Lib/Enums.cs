@@ -48,7 +48,7 @@ namespace LFSO80Lib
 
     public enum Feature_Right { LFFEATURERIGHT_DELETE, LFFEATURERIGHT_IMPORT, LFFEATURERIGHT_PROCESS, LFFEATURERIGHT_SCAN, LFFEATURERIGHT_SEARCH }
 
-    // The numbers that AFWS21's ResponseObnevioSearch names in its comments.
+    // The column types and sort direction that AFWS21's ResponseObnevioSearch asks for.
     public enum Column_Type
     {
         COLUMN_TYPE_ID = 1, COLUMN_TYPE_NAME = 2, COLUMN_TYPE_TEMPLATE_NAME = 4, COLUMN_TYPE_VOLUME_NAME = 5,

@@ -50,7 +50,7 @@ Partial Friend Class ResponseConfiguration : Implements Response
     If rq Is Nothing Then Throw New System.ArgumentNullException("Request")
     If Not TypeOf rq Is RequestConfiguration Then Throw New System.ArgumentException("Invalid request type.")
     If cxn Is Nothing Then Throw New System.ArgumentNullException("Connection")
-    If Not cxn.IsOpen Then Throw New System.InvalidOperationException("The operation is not allowed when the connection is closed.")
+    If Not cxn.IsOpen Then Throw New System.InvalidOperationException(ERM_CXN_CLOSED)
     Reset()
     Try
       ' The Guid is copied first so an error response still carries the request's id.

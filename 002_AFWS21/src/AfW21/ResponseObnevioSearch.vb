@@ -112,7 +112,7 @@ Partial Friend Class ResponseObnevioSearch : Implements Response
     If rq Is Nothing Then Throw New System.ArgumentNullException("Request")
     If Not TypeOf rq Is RequestObnevioSearch Then Throw New System.ArgumentException("Invalid request type.")
     If cxn Is Nothing Then Throw New System.ArgumentNullException("Connection")
-    If Not cxn.IsOpen Then Throw New System.InvalidOperationException("The operation is not allowed when the connection is closed.")
+    If Not cxn.IsOpen Then Throw New System.InvalidOperationException(ERM_CXN_CLOSED)
     Dim lfsr As LFSearchResultListing
     Dim lfss As LFSearch
     Try
@@ -134,22 +134,22 @@ Partial Friend Class ResponseObnevioSearch : Implements Response
       lfss.IncludeShortcut = False
       lfss.BeginSearch(True)
       Dim sp As New LFSearchListingParamsClass
-      sp.set_ColumnTypeToSortBy(CType(2, Column_Type), CType(1, Sort_Direction))
-      sp.AddStandardColumn(CType(1, Column_Type))                           'Id
-      sp.AddStandardColumn(CType(39, Column_Type))                          'Entry Type
-      sp.AddStandardColumn(CType(13, Column_Type))                          'Extension
-      sp.AddStandardColumn(CType(8, Column_Type))                           'Date Created
-      sp.AddStandardColumn(CType(9, Column_Type))                           'Date Modified
-      sp.AddStandardColumn(CType(10, Column_Type))                          'Page Count
-      sp.AddStandardColumn(CType(35, Column_Type))                          'Parent Id
-      sp.AddStandardColumn(CType(36, Column_Type))                          'Path
-      sp.AddStandardColumn(CType(27, Column_Type))                          'Template Id
-      sp.AddStandardColumn(CType(4, Column_Type))                           'Template Name
-      sp.AddStandardColumn(CType(26, Column_Type))                          'Volume Id
-      sp.AddStandardColumn(CType(5, Column_Type))                           'Volume Name
+      sp.set_ColumnTypeToSortBy(Column_Type.COLUMN_TYPE_NAME, Sort_Direction.SORT_DIRECTION_ASCENDING)
+      sp.AddStandardColumn(Column_Type.COLUMN_TYPE_ID)                      'Id
+      sp.AddStandardColumn(Column_Type.COLUMN_TYPE_ENTRY_TYPE)              'Entry Type
+      sp.AddStandardColumn(Column_Type.COLUMN_TYPE_EXTENSION)               'Extension
+      sp.AddStandardColumn(Column_Type.COLUMN_TYPE_CREATION_DATE)           'Date Created
+      sp.AddStandardColumn(Column_Type.COLUMN_TYPE_LAST_MODIFIED)           'Date Modified
+      sp.AddStandardColumn(Column_Type.COLUMN_TYPE_PAGE_COUNT)              'Page Count
+      sp.AddStandardColumn(Column_Type.COLUMN_TYPE_PARENT_ID)               'Parent Id
+      sp.AddStandardColumn(Column_Type.COLUMN_TYPE_PATH)                    'Path
+      sp.AddStandardColumn(Column_Type.COLUMN_TYPE_TEMPLATE_ID)             'Template Id
+      sp.AddStandardColumn(Column_Type.COLUMN_TYPE_TEMPLATE_NAME)           'Template Name
+      sp.AddStandardColumn(Column_Type.COLUMN_TYPE_VOLUME_ID)               'Volume Id
+      sp.AddStandardColumn(Column_Type.COLUMN_TYPE_VOLUME_NAME)             'Volume Name
       ' URL requests the same column type as Id. ProcessRequestHyperlinks later prefixes that cell
       ' value with a link base.
-      sp.AddStandardColumn(CType(1, Column_Type))                           'URL
+      sp.AddStandardColumn(Column_Type.COLUMN_TYPE_ID)                      'URL
       ' The second argument is PageIndex × PageSize, the last row number of the requested page: 3
       ' × 50 = 150. A very large PageIndex can overflow this product.
       lfsr = CType(lfss.GetSearchResultListing(sp, (m_nPageIndex * m_nPageSize)), LFSO80Lib.LFSearchResultListing)
@@ -267,8 +267,7 @@ Partial Friend Class ResponseObnevioSearch : Implements Response
     m_gd = Nothing
     If m_sta Is Nothing Then m_sta = New Status Else m_sta.Reset()
     m_nPageIndex = 1
-    ' Same value as RequestObnevioSearch.PageSizeDefault.
-    m_nPageSize = 50
+    m_nPageSize = RequestObnevioSearch.PageSizeDefault
     m_sQuery = Nothing
     m_nTargetClient = TargetClientEnum.WebLink
     m_sWebClientProfile = Nothing

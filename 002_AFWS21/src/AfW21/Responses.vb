@@ -75,7 +75,7 @@ Friend Class Responses
         End If
 
         If (Not cxn.IsOpen) Then
-            Throw New System.InvalidOperationException("The operation is not allowed when the connection is closed.")
+            Throw New System.InvalidOperationException(ERM_CXN_CLOSED)
         End If
 
         Dim rsp As Response

@@ -77,12 +77,12 @@ Friend Class Connection
 
     Private Sub ExceptionObjectClosed()
         If (Not Me.IsOpen()) Then
-            Throw New System.InvalidOperationException("The operation is not allowed when the object is closed.")
+            Throw New System.InvalidOperationException(AfW21.ERM_OBJ_CLOSED)
         End If
     End Sub
     Private Sub ExceptionObjectOpen()
         If (Me.IsOpen()) Then
-            Throw New System.InvalidOperationException("The operation is not allowed when the object is open.")
+            Throw New System.InvalidOperationException(AfW21.ERM_OBJ_OPEN)
         End If
     End Sub
 
@@ -193,13 +193,13 @@ Friend Class Connection
         Dim ue As New UnicodeEncoding()
         ' These entropy bytes must match those used when the blobs were protected on this machine,
         ' or Unprotect throws.
-        Dim baBytes(14) As Byte
-        Dim baCrap() As Byte = Nothing
+        Dim baEntropy(14) As Byte
+        Dim baBuffer() As Byte = Nothing
         ' Entropy placeholder: set the deployment's own 15 entropy bytes here.
-        baBytes(0) = 0 : baBytes(1) = 0 : baBytes(2) = 0 : baBytes(3) = 0
-        baBytes(4) = 0 : baBytes(5) = 0 : baBytes(6) = 0 : baBytes(7) = 0
-        baBytes(8) = 0 : baBytes(9) = 0 : baBytes(10) = 0 : baBytes(11) = 0
-        baBytes(12) = 0 : baBytes(13) = 0 : baBytes(14) = 0
+        baEntropy(0) = 0 : baEntropy(1) = 0 : baEntropy(2) = 0 : baEntropy(3) = 0
+        baEntropy(4) = 0 : baEntropy(5) = 0 : baEntropy(6) = 0 : baEntropy(7) = 0
+        baEntropy(8) = 0 : baEntropy(9) = 0 : baEntropy(10) = 0 : baEntropy(11) = 0
+        baEntropy(12) = 0 : baEntropy(13) = 0 : baEntropy(14) = 0
 
         Try
             Dim nIndex As Integer
@@ -216,48 +216,48 @@ Friend Class Connection
                 Case 0
                     Return
                 Case -1
-                    baCrap =
+                    baBuffer =
                         Convert.FromBase64String(m_sCredentials)
-                    baCrap =
-                        ProtectedData.Unprotect(baCrap, baBytes, DataProtectionScope.LocalMachine)
+                    baBuffer =
+                        ProtectedData.Unprotect(baBuffer, baEntropy, DataProtectionScope.LocalMachine)
                     m_cn.UserName =
-                        ue.GetString(baCrap)
+                        ue.GetString(baBuffer)
 
                     ' Plaintext bytes are wiped right after use. The Finally block wipes any
                     ' leftover buffer and the entropy.
-                    Array.Clear(baCrap, 0, baCrap.Length)
+                    Array.Clear(baBuffer, 0, baBuffer.Length)
                 Case Else
-                    baCrap =
+                    baBuffer =
                         Convert.FromBase64String(m_sCredentials.Substring(0, nIndex))
-                    baCrap =
-                        ProtectedData.Unprotect(baCrap, baBytes, DataProtectionScope.LocalMachine)
+                    baBuffer =
+                        ProtectedData.Unprotect(baBuffer, baEntropy, DataProtectionScope.LocalMachine)
                     m_cn.UserName =
-                        ue.GetString(baCrap)
+                        ue.GetString(baBuffer)
 
-                    Array.Clear(baCrap, 0, baCrap.Length)
+                    Array.Clear(baBuffer, 0, baBuffer.Length)
 
-                    baCrap =
+                    baBuffer =
                         Convert.FromBase64String(m_sCredentials.Substring(nIndex + 1))
                     ' An empty part after ";" decodes to zero bytes, which means no password.
-                    If (baCrap.Length <> 0) Then
-                        baCrap =
-                            ProtectedData.Unprotect(baCrap, baBytes, DataProtectionScope.LocalMachine)
+                    If (baBuffer.Length <> 0) Then
+                        baBuffer =
+                            ProtectedData.Unprotect(baBuffer, baEntropy, DataProtectionScope.LocalMachine)
                         m_cn.Password =
-                            ue.GetString(baCrap)
+                            ue.GetString(baBuffer)
 
-                        Array.Clear(baCrap, 0, baCrap.Length)
+                        Array.Clear(baBuffer, 0, baBuffer.Length)
                     Else
                         m_cn.Password = Nothing
                     End If
 
             End Select
             ' The buffers are already wiped here, so Finally skips them on success.
-            baCrap = Nothing
+            baBuffer = Nothing
         Catch ex As Exception
             Throw
         Finally
-            If (baCrap IsNot Nothing) Then Array.Clear(baCrap, 0, baCrap.Length)
-            Array.Clear(baBytes, 0, baBytes.Length)
+            If (baBuffer IsNot Nothing) Then Array.Clear(baBuffer, 0, baBuffer.Length)
+            Array.Clear(baEntropy, 0, baEntropy.Length)
         End Try
     End Sub
 End Class
