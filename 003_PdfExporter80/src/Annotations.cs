@@ -72,8 +72,7 @@ namespace PdfExporter80
         {
             for (int i = 1; i <= this.m_page.get_AnnotationCount(type); i++)
             {
-                object a = this.m_page.get_Annotation(type,i);
-                yield return a;
+                yield return this.m_page.get_Annotation(type,i);
             }
         }
 
@@ -86,7 +85,7 @@ namespace PdfExporter80
                 Rectangle r = coord.TransformToPdf((ILFRectangle)anot.Rectangle);
                 PdfAnnotation annot = new PdfAnnotation(writer, r);
                 annot.Put(PdfName.Subtype, new PdfName("FreeText"));
-                new PdfExporter80.Util.LfAnnotationPropertyMap(annot, (object) anot).LfToPdf(coord);
+                new PdfExporter80.Util.LfAnnotationPropertyMap(annot, anot).LfToPdf(coord);
                 writer.AddAnnotation(annot);
             }
         }
@@ -98,7 +97,7 @@ namespace PdfExporter80
                 Rectangle r = coord.TransformToPdf((ILFRectangle)anot.Rectangle);
                 PdfAnnotation annot = new PdfAnnotation(writer, r);
                 annot.Put(PdfName.Subtype, new PdfName("FreeText"));
-                new PdfExporter80.Util.LfAnnotationPropertyMap(annot, (object)anot).LfToPdf(coord);
+                new PdfExporter80.Util.LfAnnotationPropertyMap(annot, anot).LfToPdf(coord);
                 writer.AddAnnotation(annot);
             }
         }
@@ -124,7 +123,7 @@ namespace PdfExporter80
                         break;
                 }
 
-                new PdfExporter80.Util.LfAnnotationPropertyMap(annot, (object)anot).LfToPdf(coord);;
+                new PdfExporter80.Util.LfAnnotationPropertyMap(annot, anot).LfToPdf(coord);
                 writer.AddAnnotation(annot);
             }
         }
@@ -148,7 +147,7 @@ namespace PdfExporter80
                     p2.X,
                     p2.Y);
 
-                new PdfExporter80.Util.LfAnnotationPropertyMap(annot, (object)anot).LfToPdf(coords);;
+                new PdfExporter80.Util.LfAnnotationPropertyMap(annot, anot).LfToPdf(coords);
                 writer.AddAnnotation(annot);
             }
         }
@@ -182,7 +181,7 @@ namespace PdfExporter80
                           anot.Filename,
                           anot.Filename);
 
-                    new PdfExporter80.Util.LfAnnotationPropertyMap(annot, (object)anot).LfToPdf(coords);;
+                    new PdfExporter80.Util.LfAnnotationPropertyMap(annot, anot).LfToPdf(coords);
                     writer.AddAnnotation(annot);
                 }
                 finally { read.Close(); }
@@ -200,7 +199,7 @@ namespace PdfExporter80
                 // The creator name is used as the title and the note text as the contents. The
                 // note is created closed.
                 PdfAnnotation annot = PdfAnnotation.CreateText(writer, r, anot.CreatorName, anot.Text, false, null);
-                new PdfExporter80.Util.LfAnnotationPropertyMap(annot, (object)anot).LfToPdf(coords);;
+                new PdfExporter80.Util.LfAnnotationPropertyMap(annot, anot).LfToPdf(coords);
                 writer.AddAnnotation(annot);
             }
         }
@@ -252,7 +251,7 @@ namespace PdfExporter80
                 annot.Put(PdfName.Subtype, PdfName.Ink);
                 annot.Put(PdfName.Inklist, arr);
 
-                new PdfExporter80.Util.LfAnnotationPropertyMap(annot, (object)anot).LfToPdf(coords);
+                new PdfExporter80.Util.LfAnnotationPropertyMap(annot, anot).LfToPdf(coords);
                 writer.AddAnnotation(annot);
             }
 
@@ -296,7 +295,7 @@ namespace PdfExporter80
                 annot.Put(PdfName.Subtype, PdfName.Ink);
                 annot.Put(PdfName.Inklist, arr);
 
-                new PdfExporter80.Util.LfAnnotationPropertyMap(annot, (object)anot).LfToPdf(coords);
+                new PdfExporter80.Util.LfAnnotationPropertyMap(annot, anot).LfToPdf(coords);
                 writer.AddAnnotation(annot);
             }
         }
@@ -330,7 +329,7 @@ namespace PdfExporter80
                     ILFRectangle r = (ILFRectangle)anot.get_Rectangle(i + 1);
 
                     PdfAnnotation annot = MakeImageHighlight(coords, writer, r, anot.Comment);
-                    new PdfExporter80.Util.LfAnnotationPropertyMap(annot, (object)anot).LfToPdf(coords);
+                    new PdfExporter80.Util.LfAnnotationPropertyMap(annot, anot).LfToPdf(coords);
                     writer.AddAnnotation(annot);
                 }
             }
@@ -374,7 +373,7 @@ namespace PdfExporter80
 
                     PdfAnnotation annot = PdfAnnotation.CreateMarkup(writer,
                         bounding, content, pdfAnnotType, ToQuadPoints(rList));
-                    new PdfExporter80.Util.LfAnnotationPropertyMap(annot, (object)anot).LfToPdf(coords);
+                    new PdfExporter80.Util.LfAnnotationPropertyMap(annot, anot).LfToPdf(coords);
                     
                     writer.AddAnnotation(annot);
                 }
@@ -399,7 +398,7 @@ namespace PdfExporter80
             foreach (ILFStampAnnotation anot in this.GetAnnotations(Annotation_Type.ANNOTATION_TYPE_STAMP))
             {
                 PdfAnnotation annot = MakeStamp(writer, anot, coords);
-                new PdfExporter80.Util.LfAnnotationPropertyMap(annot, (object)anot).LfToPdf(coords);
+                new PdfExporter80.Util.LfAnnotationPropertyMap(annot, anot).LfToPdf(coords);
                 writer.AddAnnotation(annot);
             }
         }
@@ -413,7 +412,7 @@ namespace PdfExporter80
                 try
                 {
                     PdfAnnotation annot = MakeBitmap(writer, anot, coords);
-                    new PdfExporter80.Util.LfAnnotationPropertyMap(annot, (object)anot).LfToPdf(coords);
+                    new PdfExporter80.Util.LfAnnotationPropertyMap(annot, anot).LfToPdf(coords);
                     writer.AddAnnotation(annot);
                 }
                 catch (ArgumentException) {}
@@ -463,10 +462,8 @@ namespace PdfExporter80
             // could use Combine on the overall bounding box but this preserves it better
             foreach (var rect in rects)
             {
-                foreach (double d in ToQuadPoints(rect))
+                foreach (float f in ToQuadPoints(rect))
                 {
-                    float f = (float)d;
-
                     qpList.Add(f);
                 }
             }

@@ -120,7 +120,7 @@ namespace PdfExporter80
             if (stream != null)
             {
 
-                byte[] data = PdfReader.GetStreamBytes((PrStream)PdfReader.GetPdfObject(catalog.Get(PdfName.Metadata)));
+                byte[] data = PdfReader.GetStreamBytes(stream);
                 string s = new string(System.Text.Encoding.UTF8.GetChars(data));
                 System.Diagnostics.Debug.Write(s);
 

@@ -138,8 +138,7 @@ namespace PdfExporter80
 
             // Whichever provider holds the key, it is never passed on; SignMsg signs with the
             // certificate.
-            AsymmetricAlgorithm baseKey = cert.GetRSAPrivateKey();
-            RSA key = (RSA)baseKey;
+            RSA key = cert.GetRSAPrivateKey();
 
             X509CertificateParser parser = new X509CertificateParser();
             // Only the end certificate goes into the chain given to iTextSharp.

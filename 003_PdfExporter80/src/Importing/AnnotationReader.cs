@@ -189,7 +189,7 @@ namespace PdfExporter80.Importing
                     PdfArray quadpoints = (PdfArray)annot.Get(PdfName.Quadpoints);
                     foreach (Rectangle rect2 in Annotations.FromQuadPoints(quadpoints))
                     {
-                        converter.TransformFromPdf((ILFRectangle)strikeout.AddRectangle(), (PdfArray)new PdfRectangle(rect2));
+                        converter.TransformFromPdf((ILFRectangle)strikeout.AddRectangle(), new PdfRectangle(rect2));
                     }
                 }
                 else if (subtype.Equals(PdfName.Underline))
@@ -199,7 +199,7 @@ namespace PdfExporter80.Importing
                     PdfArray quadpoints = (PdfArray)annot.Get(PdfName.Quadpoints);
                     foreach (Rectangle rect2 in Annotations.FromQuadPoints(quadpoints))
                     {
-                        converter.TransformFromPdf((ILFRectangle)underline.AddRectangle(), (PdfArray)new PdfRectangle(rect2));
+                        converter.TransformFromPdf((ILFRectangle)underline.AddRectangle(), new PdfRectangle(rect2));
                     }
                 }
                 else

@@ -41,72 +41,72 @@ namespace PdfExporter80.Util
 			tiff.Write((byte)'I');
 			// 42 marks a TIFF file; the first IFD starts at offset 8, right after this header.
 			tiff.Write((short)42);
-			tiff.Write((int)8);
+			tiff.Write(8);
 			// Ten directory entries follow, each 12 bytes.
 			tiff.Write((short)10);
 			// tag: width
-			tiff.Write((short)TAG_WIDTH);
-			tiff.Write((short)TYPE_LONG);
-			tiff.Write((int)1);
-			tiff.Write((int)cols);
+			tiff.Write(TAG_WIDTH);
+			tiff.Write(TYPE_LONG);
+			tiff.Write(1);
+			tiff.Write(cols);
 			// tag: height
-			tiff.Write((short)TAG_HEIGHT);
-			tiff.Write((short)TYPE_LONG);
-			tiff.Write((int)1);
-			tiff.Write((int)rows);
+			tiff.Write(TAG_HEIGHT);
+			tiff.Write(TYPE_LONG);
+			tiff.Write(1);
+			tiff.Write(rows);
 			// tag: compression -> jpeg
-			tiff.Write((short)TAG_COMPRESSION);
-			tiff.Write((short)TYPE_LONG);
-			tiff.Write((int)1);
-			tiff.Write((int)6);
+			tiff.Write(TAG_COMPRESSION);
+			tiff.Write(TYPE_LONG);
+			tiff.Write(1);
+			tiff.Write(6);
 			// tag: photointerp -> white is zero
-			tiff.Write((short)TAG_PHOTOMETRICINTERP);
-			tiff.Write((short)TYPE_LONG);
-			tiff.Write((int)1);
-			tiff.Write((int)0);
+			tiff.Write(TAG_PHOTOMETRICINTERP);
+			tiff.Write(TYPE_LONG);
+			tiff.Write(1);
+			tiff.Write(0);
 			// tag: stripoffsets -> 152
-			tiff.Write((short)TAG_STRIPOFFSETS);
-			tiff.Write((short)TYPE_LONG);
-			tiff.Write((int)1);
+			tiff.Write(TAG_STRIPOFFSETS);
+			tiff.Write(TYPE_LONG);
+			tiff.Write(1);
 			// The header is 8 bytes, the IFD 2 + 10 * 12 + 4 = 126, and the two rationals 16, plus
 			// 2 bytes of padding, giving 152.
-			tiff.Write((int)152);
+			tiff.Write(152);
 			// tag: rowsperstrip -> rows
-			tiff.Write((short)TAG_ROWSPERSTRIP);
-			tiff.Write((short)TYPE_LONG);
-			tiff.Write((int)1);
+			tiff.Write(TAG_ROWSPERSTRIP);
+			tiff.Write(TYPE_LONG);
+			tiff.Write(1);
 			// The whole image is one strip.
-			tiff.Write((int)rows);
+			tiff.Write(rows);
 			// tag: bytecounts -> data.length
-			tiff.Write((short)TAG_STRIPBYTECOUNTS);
-			tiff.Write((short)TYPE_LONG);
-			tiff.Write((int)1);
-			tiff.Write((int)jpegdata.Length);
+			tiff.Write(TAG_STRIPBYTECOUNTS);
+			tiff.Write(TYPE_LONG);
+			tiff.Write(1);
+			tiff.Write(jpegdata.Length);
 			// tag: xresolution -> 300
-			tiff.Write((short)TAG_XRESOLUTION);
-			tiff.Write((short)TYPE_RATIONAL);
-			tiff.Write((int)1);
+			tiff.Write(TAG_XRESOLUTION);
+			tiff.Write(TYPE_RATIONAL);
+			tiff.Write(1);
 			// Offsets 134 and 142 point at the two rationals written after the next IFD pointer.
-			tiff.Write((int)134);
+			tiff.Write(134);
 			// tag: yresolution -> 300
-			tiff.Write((short)TAG_YRESOLUTION);
-			tiff.Write((short)TYPE_RATIONAL);
-			tiff.Write((int)1);
-			tiff.Write((int)142);
+			tiff.Write(TAG_YRESOLUTION);
+			tiff.Write(TYPE_RATIONAL);
+			tiff.Write(1);
+			tiff.Write(142);
 			// tag: resoulutioninchese -> 2
-			tiff.Write((short)TAG_RESOLUTIONUNIT);
-			tiff.Write((short)TYPE_LONG);
-			tiff.Write((int)1);
+			tiff.Write(TAG_RESOLUTIONUNIT);
+			tiff.Write(TYPE_LONG);
+			tiff.Write(1);
 			// Unit 2 means resolution is given per inch.
-			tiff.Write((int)2);
+			tiff.Write(2);
 			//next IDF
-			tiff.Write((int)0);
+			tiff.Write(0);
 
 			// Each rational is a numerator then a denominator: 300 / 1.
-			tiff.Write((int)300);
-			tiff.Write((int)1);
-			tiff.Write((int)300);
-			tiff.Write((int)1);
+			tiff.Write(300);
+			tiff.Write(1);
+			tiff.Write(300);
+			tiff.Write(1);
 			// Two padding bytes bring the data to offset 152.
 			tiff.Write((short)0);
 			tiff.Write(jpegdata, 0, jpegdata.Length);
