@@ -44,8 +44,6 @@ namespace PdfExporter80
         public void WritePageTextVisible(ILFPage page, Image img, PdfWriter writer,
              bool applyRedactions)
         {
-            double imgH = img.Height / img.DpiY;
-            double imgW = img.Width / img.DpiX;
 
             // Redacted positions drop text under redactions so it is not searchable in the output.
             IEnumerable<TextPosition> words = applyRedactions ?
@@ -72,8 +70,6 @@ namespace PdfExporter80
             bool applyRedactions)
         {
             PdfContentByte cb = writer.DirectContent;
-            double imgH = img.Height / img.DpiY;
-            double imgW = img.Width / img.DpiX;
 
             cb.BeginText();
             cb.SetTextRenderingMode(PdfContentByte.TEXT_RENDER_MODE_INVISIBLE);
@@ -98,7 +94,7 @@ namespace PdfExporter80
 
                 // Image pixels become PDF points at 72 per inch, e.g. 300 pixels at 300 DPI is 72
                 // points.
-                Rectangle r = Scale(word.Rect, 72f / img.DpiX, 72f / img.DpiY);
+                Rectangle r = Scale(word.Rect, Pdf.PDF_UNITS / img.DpiX, Pdf.PDF_UNITS / img.DpiY);
                 // The image origin is top-left and PDF is bottom-left, so y is flipped against the
                 // page height.
                 float y = writer.PageSize.Height - (r.Height + r.Bottom);
@@ -120,8 +116,6 @@ namespace PdfExporter80
         private List<PdfWord> GetPdfWords(IEnumerable<TextPosition> words, Image img, PdfWriter writer)
         {
             List<PdfWord> pdfWords = new List<PdfWord>();
-            double imgH = img.Height / img.DpiY;
-            double imgW = img.Width / img.DpiX;
 
             foreach (var word in words)
             {
@@ -136,7 +130,7 @@ namespace PdfExporter80
                         continue;
                 }
                 Rectangle lfr = word.Rect;
-                Rectangle r = Scale(lfr, 72f / img.DpiX, 72f / img.DpiY);
+                Rectangle r = Scale(lfr, Pdf.PDF_UNITS / img.DpiX, Pdf.PDF_UNITS / img.DpiY);
                 float y = writer.PageSize.Height - (r.Height + r.Bottom);
 
                 int descend;

@@ -99,8 +99,8 @@ namespace PdfExporter80
                     // Turns pixels into points. Example: at 300 dpi, 72/300*100 = 24%, so 2550 px
                     // becomes 612 pt. DpiX and DpiY are whole numbers, so the division is in float.
                     pageImage.ScalePercent(
-                        72f / pageImage.DpiX * 100,
-                        72f / pageImage.DpiY * 100);
+                        Pdf.PDF_UNITS / pageImage.DpiX * 100,
+                        Pdf.PDF_UNITS / pageImage.DpiY * 100);
 
                     // The first exported page sets the size the document opens with. Each later
                     // page gets its own size before NewPage.

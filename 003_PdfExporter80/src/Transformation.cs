@@ -39,40 +39,40 @@ namespace PdfExporter80
 			// Comvert a point in image to a point in pdf
 			// Back conversion is obvious...
 			
-			const float pdf_dpi = 72;
+			const float pdf_dpi = Pdf.PDF_UNITS;
 
-			// For 0 and 180 degrees the sx scale uses DpiX. For 90 and 270, h and w swap their
-			// sources, and so do src_w and src_h.
-			float h;
+			// For 0 and 180 degrees the sx scale uses DpiX. For 90 and 270, xDpi and yDpi swap
+			// their sources, and so do src_w and src_h.
+			float xDpi;
 			switch(rotation)
 			{
 				case LFSO80Lib.Rotation_Amount.Rotation_0:
 				case LFSO80Lib.Rotation_Amount.Rotation_180:
-					h = img.DpiX;
+					xDpi = img.DpiX;
 					break;
 				default:
-					h = img.DpiY;
+					xDpi = img.DpiY;
 					break;
 			}
 			
 			// At 300 dpi, sx = 72 / 300 = 0.24, so 3300 pixels become 792 points.
-			float sx = pdf_dpi/h;
+			float sx = pdf_dpi/xDpi;
 			
-			float w;
+			float yDpi;
 			
 			switch(rotation)
 			{
 				case LFSO80Lib.Rotation_Amount.Rotation_0:
 				case LFSO80Lib.Rotation_Amount.Rotation_180:
-					w = img.DpiY;
+					yDpi = img.DpiY;
 					break;
 				default:
-					w = img.DpiX;
+					yDpi = img.DpiX;
 					break;
 			}
 
 
-			float sy = pdf_dpi/w;
+			float sy = pdf_dpi/yDpi;
 			
 			float src_w;
 			

@@ -125,17 +125,15 @@ namespace PdfExporter80.Importing
                                 // bytes per row.
                                 byte[] bmpData = AllocateBitonalBuffer(width, height);
                                 new TiffFaxDecoder(1, width, height).DecodeT6(bmpData, data, 0, height, 0);
-                                int components = 1;
-                                // One component marks the buffer as bitonal.
-                                new Bitmap(width, height, components, bmpData).WriteBitmap(sizeAndPosition, tiff);
+                                int bitsPerPixel = 1;
+                                // One bit per pixel marks the buffer as bitonal.
+                                new Bitmap(width, height, bitsPerPixel, bmpData).WriteBitmap(sizeAndPosition, tiff);
                             }
                             else if (PdfName.Dctdecode.Equals(filter))
                             {
                                 // JPEG data is passed through undecoded and wrapped in a TIFF
                                 // header.
                                 byte[] imgdata = PdfReader.GetStreamBytesRaw((PrStream)objDict);
-                                // This value is not used by the TIFF writer.
-                                int components = 8;
                                 Util.Tiff.MakeTiffJpeg(objDict, imgdata, tiff);
                             }
                             else
@@ -147,8 +145,8 @@ namespace PdfExporter80.Importing
                                 int bitsPerComponent = int.Parse(objDict.Get(PdfName.Bitspercomponent).ToString());
                                 // Bits per pixel for the image's colour channels, e.g. 8 bits per
                                 // component gives 24 for RGB and 8 for gray.
-                                int components = GetBitsPerPixel(objDict, bitsPerComponent, imgdata);
-                                new Bitmap(width, height, components, imgdata).WriteBitmap(sizeAndPosition, tiff);
+                                int bitsPerPixel = GetBitsPerPixel(objDict, bitsPerComponent, imgdata);
+                                new Bitmap(width, height, bitsPerPixel, imgdata).WriteBitmap(sizeAndPosition, tiff);
                             }
 
                             // Rewind so the caller reads from the start of the written stream.
@@ -206,16 +204,16 @@ namespace PdfExporter80.Importing
                                     byte[] data = PdfReader.GetStreamBytesRaw((PrStream)objDict);
                                     byte[] bmpData = AllocateBitonalBuffer(width, height);
                                     new TiffFaxDecoder(1, width, height).DecodeT6(bmpData, data, 0, height, 0);
-                                    int components = 1;
-                                    results.Add( new Bitmap(width, height, components, bmpData));
+                                    int bitsPerPixel = 1;
+                                    results.Add( new Bitmap(width, height, bitsPerPixel, bmpData));
                             }
                             else
                             {
 
                                 byte[] imgdata = PdfReader.GetStreamBytes((PrStream)objDict);
                                 int bitsPerComponent = int.Parse(objDict.Get(PdfName.Bitspercomponent).ToString());
-                                int components = GetBitsPerPixel(objDict, bitsPerComponent, imgdata);
-                                results.Add(new Bitmap(width, height, components, imgdata));
+                                int bitsPerPixel = GetBitsPerPixel(objDict, bitsPerComponent, imgdata);
+                                results.Add(new Bitmap(width, height, bitsPerPixel, imgdata));
                             }
                         }
                     }
@@ -337,7 +335,7 @@ namespace PdfExporter80.Importing
                 foreach (KeyValuePair<PdfName, PdfObject> entry in fontDict)
                 {
 
-                    PdfName fontName = (PdfName)entry.Key;
+                    PdfName fontName = entry.Key;
                     if (!fonts.ContainsKey(fontName))
                     {
                         // Each font entry must be an indirect reference, otherwise this cast

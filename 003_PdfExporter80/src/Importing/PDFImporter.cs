@@ -52,7 +52,7 @@ namespace PdfExporter80.Importing
                 // page dictionaries directly in Kids.
                 for (int ii = 0; ii < reader.NumberOfPages; ii++)
                 {
-                    PdfDictionary pageDict = (PdfDictionary)PdfReader.GetPdfObject((PdfObject)pageRefs.ArrayList[ii]);
+                    PdfDictionary pageDict = (PdfDictionary)PdfReader.GetPdfObject(pageRefs.ArrayList[ii]);
 
                     List<MemoryStream> imageDataStreams = ContentParser.ExtractBitmapStreams(pageDict);
                     // Exactly one image per page is required, because the page is rebuilt from
@@ -102,8 +102,8 @@ namespace PdfExporter80.Importing
                 // Converts PDF points to image pixels and flips the y axis from bottom-up to
                 // top-down. For example, at 200 dpi, y=72 on a 2200-pixel-high image gives Bottom
                 // 2000. Only DpiX is used, for both axes.
-                rect.Bottom = (int)((iTextSharp.text.Rectangle)pageImg).Height - (int)((t.Y * pageImg.DpiX) / 72);
-                rect.Left = (int)((t.X * pageImg.DpiX) / 72);
+                rect.Bottom = (int)pageImg.Height - (int)((t.Y * pageImg.DpiX) / Pdf.PDF_UNITS);
+                rect.Left = (int)((t.X * pageImg.DpiX) / Pdf.PDF_UNITS);
                 rect.Top = rect.Bottom - (int)t.FontSize;
                 // Word boxes have zero width; only the start position and font-size height are
                 // recorded.

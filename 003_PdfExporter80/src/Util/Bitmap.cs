@@ -110,8 +110,8 @@ namespace PdfExporter80.Util
             bw.Write(0);
             // Example: 2550 px across a 612 pt width gives 2550 * 72 * 39.38 / 612 ≈ 11813 px/m,
             // which is 300 dpi.
-            bw.Write((int)System.Math.Round((m_width * 72 * 39.38) / imageLocation.Width)); //pixels/meter = (pixels/inch)*(72.dpi)*(39.38inches/meter)
-            bw.Write((int)System.Math.Round((m_height * 72 * 39.38) / imageLocation.Height));
+            bw.Write((int)System.Math.Round((m_width * Pdf.PDF_UNITS * 39.38) / imageLocation.Width)); //pixels/meter = (pixels/inch)*(72.dpi)*(39.38inches/meter)
+            bw.Write((int)System.Math.Round((m_height * Pdf.PDF_UNITS * 39.38) / imageLocation.Height));
             bw.Write(0);
             bw.Write(0);
 

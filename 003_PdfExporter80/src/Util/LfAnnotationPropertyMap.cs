@@ -192,13 +192,13 @@ namespace PdfExporter80.Util
 			{
 				// The focus point and the box are both converted into PDF space before the nearest
 				// edge point is chosen, so the distances are measured in one space.
-				System.Drawing.Point FocusPopint = coords.TransformToPdf(m_wrapper.FocusPosition);
+				System.Drawing.Point focusPoint = coords.TransformToPdf(m_wrapper.FocusPosition);
 				Rectangle boundary = coords.TransformToPdf(m_wrapper.Rectangle);
 
-				System.Drawing.Point boundaryPoint = FindFocusConnectionPoint(boundary, FocusPopint);
+				System.Drawing.Point boundaryPoint = FindFocusConnectionPoint(boundary, focusPoint);
 				PdfArray calloutArray = new PdfArray();
-				calloutArray.Add(new PdfNumber(FocusPopint.X));
-				calloutArray.Add(new PdfNumber(FocusPopint.Y));
+				calloutArray.Add(new PdfNumber(focusPoint.X));
+				calloutArray.Add(new PdfNumber(focusPoint.Y));
 				calloutArray.Add(new PdfNumber(boundaryPoint.X));
 				calloutArray.Add(new PdfNumber(boundaryPoint.Y));
 				m_annotDict.Put(new PdfName("CL"), calloutArray);
